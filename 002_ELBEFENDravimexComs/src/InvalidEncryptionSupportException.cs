@@ -1,0 +1,15 @@
+namespace ELBEFEN.Dravimex.Coms {
+    using ELBEFEN.Dravimex.Coms.Serialization;
+
+    public class InvalidEncryptionSupportException : SerializableException {
+        /// <summary>
+        /// The parameterless constructor is protected.
+        /// </summary>
+        protected InvalidEncryptionSupportException()
+            : base() { }
+
+        public InvalidEncryptionSupportException(string message)
+            : base(message) {
+        }
+    }
+}

@@ -1,0 +1,3 @@
+namespace ELBEFEN.Dravimex.Coms.ObjectModel.RealTimeSync
+{
+}
