@@ -30,5 +30,9 @@ namespace ELBEFEN.Dravimex.Config
 		/// Safe recommended default...allow discovery.
 		/// </summary>
 		Default						= 0x40 + 0x00 + 0x00 + 0x00 + 0x00 + 0x00 + 0x00 + 0x01,
+		/// <summary>
+		/// Every level.
+		/// </summary>
+		All							= Declared | SimpleOnly | Discover | Default,
 	}
 }

@@ -7,7 +7,7 @@ using System.Drawing;
 /// <summary>
 /// Path helpers plus a shell call for looking up file-type icons.
 /// </summary>
-internal static class PathUtils
+public static class PathUtils
 {
 	/// <summary>
 	/// Defines the different icon sizes that can be requested.
