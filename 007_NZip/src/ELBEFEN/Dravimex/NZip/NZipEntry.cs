@@ -124,9 +124,9 @@ namespace ELBEFEN.Dravimex.NZip
             Stream stream = this.Owner.OpenDataStream(this);
             // Read wrappers are applied in reverse order of the write wrappers, so the last
             // transform written is the first one undone.
-            for (int x = _storageProviders.Count - 1; x >= 0; x--)
+            for (int x = this.StorageProviders.Count - 1; x >= 0; x--)
             {
-                stream = _storageProviders[x].GetReadStream(stream);
+                stream = this.StorageProviders[x].GetReadStream(stream);
             }
             return stream;
         }
@@ -141,7 +141,7 @@ namespace ELBEFEN.Dravimex.NZip
             Stream stream = container.WriteDataStream(this);
             // Each provider wraps the previous stream, so data passes through the providers in
             // reverse list order before reaching the container.
-            foreach (StorageProvider sp in _storageProviders)
+            foreach (StorageProvider sp in this.StorageProviders)
             {
                 stream = sp.GetWriteStream(stream);
             }
