@@ -390,7 +390,7 @@ namespace ELBEFEN.Dravimex.Coms.ObjectModel
         protected virtual void OnDeserialize(SerializationReader reader)
         {
             int count = 0;
-            reader.BeginListContext(null, out count);
+            reader.BeginListContext(null, ref count);
             // The loop counts from 1 to count inclusive, so it still reads exactly count items.
             for (int index = 1; index <= count; index++) // NOTE: Non-zero based.
             {
