@@ -64,13 +64,17 @@ Public Class ZipSession
         If Not basePath.EndsWith(Path.DirectorySeparatorChar.ToString()) Then
             basePath &= Path.DirectorySeparatorChar
         End If
-        Dim outputPath As String = Path.GetFullPath(Path.Combine(basePath, entry.Name.Replace("/"c, "\"c)))
+        Dim outputPath As String = Path.GetFullPath(Path.Combine(basePath, entry.Name.Replace("/"c, Path.DirectorySeparatorChar)))
         ' An entry that resolves outside the folder, such as a ..\ name, throws instead of being
         ' written.
         If Not outputPath.StartsWith(basePath, StringComparison.OrdinalIgnoreCase) Then
             Throw New ApplicationException("The zip entry '" & entry.Name & "' lies outside the extract folder.")
         End If
         Directory.CreateDirectory(Path.GetDirectoryName(outputPath))
+        ' A folder entry ("sub/") has no content; its folder now exists.
+        If entry.IsDirectory Then
+            Return
+        End If
 
         ' FileMode.Create overwrites, so a later duplicate entry name wins.
         Using outputStream As FileStream = File.Open(outputPath, _
