@@ -78,7 +78,7 @@ namespace VALDEZO.GALLENEX.Scanning.Pdf
 				// Example: ".\Ghostscript\gswin32c.exe" becomes
 				// "<BasePath>\Ghostscript\gswin32c.exe".
 				if( gspath.StartsWith( "." ) )
-					return Path.GetFullPath( Path.Combine( Settings.Config.BasePath, gspath ) );
+					return Path.GetFullPath( Path.Combine( Scanning.Config.BasePath, gspath ) );
 				
 				return gspath;
 			}

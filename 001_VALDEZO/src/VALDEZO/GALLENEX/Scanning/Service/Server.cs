@@ -8,6 +8,7 @@ using ELBEFEN.Dravimex.Coms.Serialization;
 using ELBEFEN.Dravimex.Coms.Serialization.BinarySerialization;
 using ELBEFEN.Dravimex.Hosting.Service.Install;
 using ELBEFEN.Dravimex.Logging;
+using ELBEFEN.Dravimex.Win32;
 using VALDEZO.GALLENEX.Scanning.Common;
 using VALDEZO.GALLENEX.Scanning.Common.Net;
 using VALDEZO.GALLENEX.Scanning.Logging;

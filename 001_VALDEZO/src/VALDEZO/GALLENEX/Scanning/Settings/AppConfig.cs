@@ -98,7 +98,7 @@ namespace VALDEZO.GALLENEX.Scanning.Settings
         {
             try
             {
-                AppConfig ret = ELBEFEN.Dravimex.Coms.Core.OpenSettingFile<AppConfig>(AppConfig.FileObjectName);
+                AppConfig ret = Core.OpenSettingFile<AppConfig>(AppConfig.FileObjectName);
                 if (!ret.ValidateInstanceInfo())
                     Save(ret, 1);
                 return ret;
@@ -140,7 +140,7 @@ namespace VALDEZO.GALLENEX.Scanning.Settings
         {
             try
             {
-                ELBEFEN.Dravimex.Coms.Core.WriteSettingFile(FileObjectName, config);
+                Core.WriteSettingFile(FileObjectName, config);
             }
             catch
             {
@@ -197,7 +197,7 @@ namespace VALDEZO.GALLENEX.Scanning.Settings
         {
             // Resolve relative to Config.BasePath.
             if (path.StartsWith("."))
-                path = Path.GetFullPath(Path.Combine(ELBEFEN.Dravimex.Config.Config.BasePath, path));
+                path = Path.GetFullPath(Path.Combine(Scanning.Config.BasePath, path));
 
             // Make sure the path exists if create parameter is true.
             if (create)
