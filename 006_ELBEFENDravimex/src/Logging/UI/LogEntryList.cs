@@ -44,7 +44,7 @@ namespace ELBEFEN.Dravimex.Logging.UI
 			{
 				this.LogEntry = logEntry;
 				// Text and sub-items follow the column order: Type, Date, Time, Subject.
-				this.Text = this.LogEntry.Type.ToString();
+				this.Text = LoggingTools.GetTypeName(this.LogEntry.Type);
 				this.SubItems.Add(this.LogEntry.EventTime.ToString("MM/dd/yy"));
 				this.SubItems.Add(this.LogEntry.EventTime.ToString("h:mm:ss tt"));
 				this.SubItems.Add(this.LogEntry.Subject);
