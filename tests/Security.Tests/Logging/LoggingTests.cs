@@ -1,3 +1,5 @@
+extern alias logging;
+
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
@@ -6,8 +8,8 @@ using System.Linq;
 using System.Text;
 using System.Threading;
 using System.Windows.Forms;
-using ELBEFEN.Dravimex.Logging;
-using ELBEFEN.Dravimex.Logging.UI;
+using logging::ELBEFEN.Dravimex.Logging;
+using logging::ELBEFEN.Dravimex.Logging.UI;
 using Xunit;
 
 namespace Security.Tests.Logging
