@@ -126,7 +126,10 @@ namespace VALDEZO.GALLENEX.Scanning.Service
                         }
 
                         if (isTime)
+                        {
                             Transmit(config);
+                            _lastTransmitTime = DateTime.Now;
+                        }
 
                         // Clean up files no longer needed.
                         if ((_lastCleanupTime == DateTime.MinValue) || (DateTime.Now.Subtract(_lastCleanupTime).TotalHours > 1))

@@ -76,8 +76,9 @@ namespace VALDEZO.GALLENEX.Scanning.UI
 
             // The fallback also takes this branch, so a source without its own encoder is written
             // as JPEG data. JPEG rotation is requested from the encoder at save time, not applied
-            // to the pixels.
-            if (imageCodecInfo == jpeg)
+            // to the pixels. Mono's GDI+ ignores that request, so there JPEG pixels are rotated
+            // like any other format.
+            if (imageCodecInfo == jpeg && Type.GetType("Mono.Runtime") == null)
             {
                 int parameterCount = 1;
                 EncoderParameters parameters = new EncoderParameters(parameterCount);

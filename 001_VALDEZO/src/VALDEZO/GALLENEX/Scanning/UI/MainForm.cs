@@ -1725,7 +1725,7 @@ namespace VALDEZO.GALLENEX.Scanning.UI
                     Service.InstallTools.CreateInstallPackage(
                         ZipFileSelectionDialog.FileName, 
                         InstallPackageSaveDialog.FileName, 
-                        Path.GetFileName(Process.GetCurrentProcess().MainModule.FileName));
+                        Path.GetFileName(Application.ExecutablePath));
 
                     ShowInformation("Install package file created successfully.");
                 }
