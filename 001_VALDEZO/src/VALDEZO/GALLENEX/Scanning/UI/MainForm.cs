@@ -1725,7 +1725,7 @@ namespace VALDEZO.GALLENEX.Scanning.UI
                     Service.InstallTools.CreateInstallPackage(
                         ZipFileSelectionDialog.FileName, 
                         InstallPackageSaveDialog.FileName, 
-                        Path.GetFileName(Application.ExecutablePath));
+                        Path.GetFileName(Process.GetCurrentProcess().MainModule.FileName));
 
                     ShowInformation("Install package file created successfully.");
                 }
