@@ -81,7 +81,11 @@ Public Class ServiceStateComponent
                 ServiceController.ServiceName = _appDescr.ServiceInfo.ServiceName
                 Me.ServiceUpdateTimer.Enabled = True
             Else
-                ServiceController.Close()
+                Try
+                    ServiceController.Close()
+                Catch ex As NotImplementedException
+                    ' Mono's ServiceController has no Close; with no service there is nothing open.
+                End Try
                 Me.ServiceUpdateTimer.Enabled = False
             End If
             UpdateServiceInfo()

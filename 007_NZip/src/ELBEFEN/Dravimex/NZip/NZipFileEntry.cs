@@ -148,7 +148,7 @@ namespace ELBEFEN.Dravimex.NZip
                 }
                 // Path is rooted at "\" when set through the property, so the combined value
                 // begins with a backslash.
-                return System.IO.Path.Combine(this.Path, this.FileName);
+                return this.Path + "\\" + this.FileName;
             }
         }
 
@@ -189,7 +189,8 @@ namespace ELBEFEN.Dravimex.NZip
                 }
                 // The leading backslash is trimmed first; otherwise Combine would treat the entry
                 // path as rooted and drop basePath.
-                actualFile = System.IO.Path.GetFullPath(System.IO.Path.Combine(basePath, this.FullPathName.TrimStart('\\')));
+                // Entry paths use backslashes; on Linux each becomes a folder separator.
+                actualFile = System.IO.Path.GetFullPath(System.IO.Path.Combine(basePath, this.FullPathName.TrimStart('\\').Replace('\\', System.IO.Path.DirectorySeparatorChar)));
                 // Rejects entry names with ".." segments that would resolve outside the folder.
                 // basePath ends in a separator, so a sibling folder sharing the same name prefix
                 // does not pass the check.

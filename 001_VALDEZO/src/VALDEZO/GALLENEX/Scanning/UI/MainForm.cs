@@ -1721,11 +1721,11 @@ namespace VALDEZO.GALLENEX.Scanning.UI
                 using (BeginWait())
                 {
                     // The running executable's file name is passed so that the package knows which
-                    // program to restart.
+                    // program to restart. Under Mono the process's main module is mono itself.
                     Service.InstallTools.CreateInstallPackage(
                         ZipFileSelectionDialog.FileName, 
                         InstallPackageSaveDialog.FileName, 
-                        Path.GetFileName(Process.GetCurrentProcess().MainModule.FileName));
+                        Path.GetFileName(System.Reflection.Assembly.GetEntryAssembly().Location));
 
                     ShowInformation("Install package file created successfully.");
                 }
