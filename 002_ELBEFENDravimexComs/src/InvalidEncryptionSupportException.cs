@@ -1,6 +1,7 @@
 namespace ELBEFEN.Dravimex.Coms {
     using ELBEFEN.Dravimex.Coms.Serialization;
 
+    [System.Serializable]
     public class InvalidEncryptionSupportException : SerializableException {
         /// <summary>
         /// The parameterless constructor is protected.

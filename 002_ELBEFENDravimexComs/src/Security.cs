@@ -84,7 +84,7 @@ namespace ELBEFEN.Dravimex.Coms
 				Hashtable attributes = new Hashtable(1);
 				// key id is hard coded to "1.2.840.113549.1.9.21" for PKCS#8 Shrouded Key processing
 				attributes.Add("1.2.840.113549.1.9.21", list);
-				pkcs12.AddCertificate(new X509Certificate2(cert), attributes);
+				pkcs12.AddCertificate(new Mono.Security.X509.X509Certificate(cert), attributes);
 				pkcs12.AddPkcs8ShroudedKeyBag(key, attributes);
 				// Reloading from PKCS#12 produces a certificate that carries its private key.
 				return new X509Certificate2(pkcs12.GetBytes(), password);

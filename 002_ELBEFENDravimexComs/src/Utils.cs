@@ -113,6 +113,23 @@ namespace ELBEFEN.Dravimex.Coms
             }
         }
 
+        /// <summary>
+        /// With NoWorkerPool the callback runs on a new background thread of the given priority
+        /// instead of the thread pool.
+        /// </summary>
+        internal static void StartThread(WaitCallback callback, object state, ThreadPriority priority, RadixWaitCallbackFlags flags)
+        {
+            if ((flags & RadixWaitCallbackFlags.NoWorkerPool) == 0)
+            {
+                StartThread(callback, state);
+                return;
+            }
+            Thread thread = new Thread(delegate() { callback(state); });
+            thread.IsBackground = true;
+            thread.Priority = priority;
+            thread.Start();
+        }
+
         internal static IPEndPoint[] GetIPEndPoints(string bindingHost, int port)
         {
             return GetIPEndPoints(new string[] { bindingHost }, port);

@@ -1,7 +1,6 @@
 using System.Net;
 using System.Net.Sockets;
 
-using ELBEFEN.Dravimex.Coms.Objects;
 using ELBEFEN.Dravimex.Coms.Transmission;
 
 namespace ELBEFEN.Dravimex.Coms.Net

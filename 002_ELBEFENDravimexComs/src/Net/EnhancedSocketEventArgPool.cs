@@ -206,24 +206,19 @@ namespace ELBEFEN.Dravimex.Coms.Net
                 {
                     if (this.CurrentSocket != null && this.CurrentSocket.Connected)
                     {
-                        bool disc = false;
-
                         try
                         {
-                            // Disconnect(true) keeps the socket for reuse; if that throws, the
-                            // socket is closed and dropped. A socket that is not connected stays
-                            // in CurrentSocket.
-                            this.CurrentSocket.Disconnect(true);
+                            // The socket is shut down and dropped rather than kept for reuse with
+                            // Disconnect(true), which on Mono leaves the connection open while a
+                            // receive is pending, so the peer never saw the close. A socket that
+                            // is not connected stays in CurrentSocket.
+                            this.CurrentSocket.Shutdown(SocketShutdown.Both);
                         }
                         catch
                         {
-                            disc = true;
                         }
 
-                        if (disc)
-                        {
-                            KillSocket();
-                        }
+                        KillSocket();
                     }
                     _listener = null;
                     Interlocked.Exchange(ref _poolContext, null);

@@ -414,6 +414,7 @@ namespace ELBEFEN.Dravimex.Coms.ObjectModel
         #endregion Interface IRecordObjectList
     }
 
+    [System.Serializable]
     public class VersionNewerThanExpectedException : ELBEFEN.Dravimex.Coms.Serialization.SerializableException
     {
         private static string GetMessage(Type deserializedType)

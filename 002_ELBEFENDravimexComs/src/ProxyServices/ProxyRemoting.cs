@@ -273,6 +273,7 @@ namespace ELBEFEN.Dravimex.Coms.ProxyServices
 	}
 
 	/// <summary>ServiceInvocationException is used to relay exceptions from service calls on remote machines.</summary>
+	[System.Serializable]
 	public class ServiceInvocationException : Exception
 	{
 		private string _toStringValue;
@@ -288,6 +289,7 @@ namespace ELBEFEN.Dravimex.Coms.ProxyServices
 		}
 	}
 
+	[System.Serializable]
 	public class ServiceNotFoundException : Serialization.SerializableException
 	{
 		private string _serviceTargetName;
@@ -342,6 +344,7 @@ namespace ELBEFEN.Dravimex.Coms.ProxyServices
 		}
 	}
 
+	[System.Serializable]
 	public class ServiceMethodNotFoundException : ServiceNotFoundException
 	{
 		private string _methodName;

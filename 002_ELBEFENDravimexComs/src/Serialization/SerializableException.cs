@@ -2,6 +2,7 @@ namespace ELBEFEN.Dravimex.Coms.Serialization {
     using System;
     using ELBEFEN.Dravimex.Coms.Transmission;
 
+    [System.Serializable]
     public class SerializableException : Exception, ISerializableEx, IStreamReadableException {
         string _message;
         bool _serializeMessage = false;

@@ -2,6 +2,7 @@ namespace ELBEFEN.Dravimex.Coms.Transmission
 {
     using ELBEFEN.Dravimex.Coms.Serialization;
 
+    [System.Serializable]
     public class NotConnectedException : SerializableException
     {
         /// <summary>

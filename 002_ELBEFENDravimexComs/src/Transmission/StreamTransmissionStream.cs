@@ -20,7 +20,31 @@ namespace ELBEFEN.Dravimex.Coms.Transmission
         /// <summary>
         /// Sits at 0x04, between the direction bits and Ping.
         /// </summary>
-        InfoOnlyPacket = 0x4
+        InfoOnlyPacket = 0x4,
+
+        // The names the channels write and the provider reads by; each stands for one bit above,
+        // so what a sender sets is what the receiver tests.
+        IsLocal = LocalChannel,
+        /// <summary>
+        /// Set on packets sent on a channel the other side opened.
+        /// </summary>
+        IsRemote = RemoteChannel,
+        /// <summary>
+        /// Tells the receiver to look the id up among its own (local) channels.
+        /// </summary>
+        CloseFlag = RemoteChannel,
+        PingChannel = Ping,
+        IsException = Exception,
+        ExceptionFlag = Exception,
+        /// <summary>
+        /// Set on a channel's first packet, which lets the receiver create the channel.
+        /// </summary>
+        HasStreamInfo = OpenChannel,
+        Version = OpenChannel,
+        IsFinished = Close,
+        CloseAllFlag = Close,
+        CloseChannelFlag = Close,
+        IsInfo = InfoOnlyPacket
     }
 
     public interface IStreamReadableException
