@@ -60,7 +60,10 @@ namespace Security.Tests.Coms
 
                 using (NetTestClient client = new NetTestClient("tcp://127.0.0.1:" + port + "/?pki=on&" + TrustQuery(otherCa)))
                 {
-                    Assert.ThrowsAny<Exception>(() => client.Connect());
+                    Exception refused = Record.Exception(() => client.Connect());
+
+                    Assert.IsType<RadixConnection.ConnectionFailedException>(refused);
+                    Assert.Contains("issuer is not trusted", refused.Message);
                     Assert.False(client.IsConnected);
                 }
             }
