@@ -10,7 +10,6 @@ internal struct TSInt
     public int Value
     {
         get { return Interlocked.CompareExchange(ref _value, 0, 0); }
-        set { Interlocked.Exchange(ref _value, value); }
     }
 
     /// <summary>

@@ -68,11 +68,6 @@ namespace ELBEFEN.Dravimex.Coms.PKI
             _hostName = hostName;
         }
 
-        public string HostName
-        {
-            get { return _hostName; }
-        }
-
         public override bool Covers(CertificateSubject subject)
         {
             HostSubject other = subject as HostSubject;

@@ -15,11 +15,6 @@ namespace ELBEFEN.Dravimex.Coms.PKI
         {
         }
 
-        public PrivateKey(AsymmetricKeyParameters parameters)
-            : base(parameters)
-        {
-        }
-
         private static AsymmetricKeyParameters GenerateParameters(AsymmetricAlgorithms algorithm)
         {
             if (algorithm != AsymmetricAlgorithms.RSA)

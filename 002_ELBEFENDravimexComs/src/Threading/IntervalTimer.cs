@@ -24,7 +24,6 @@ namespace ELBEFEN.Dravimex.Coms.Threading
 
         public bool Active
         {
-            get { return _active; }
             set
             {
                 lock (_lock)
@@ -42,7 +41,6 @@ namespace ELBEFEN.Dravimex.Coms.Threading
         /// </summary>
         public TimeSpan Interval
         {
-            get { return _interval; }
             set
             {
                 lock (_lock)
