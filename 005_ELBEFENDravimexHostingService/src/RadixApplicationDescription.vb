@@ -157,9 +157,13 @@ Public MustInherit Class RadixApplicationDescription
         Dim trust As Security.PermissionSet = Nothing
         ' Reuses the current domain's default grant set; with no grant set, the new domain gets
         ' unrestricted permissions.
-        If AppDomain.CurrentDomain.ApplicationTrust IsNot Nothing AndAlso AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet IsNot Nothing Then
-            trust = AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet.PermissionSet
-        End If
+        Try
+            If AppDomain.CurrentDomain.ApplicationTrust IsNot Nothing AndAlso AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet IsNot Nothing Then
+                trust = AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet.PermissionSet
+            End If
+        Catch ex As NotImplementedException
+            ' Mono has no ApplicationTrust: no grant set.
+        End Try
         If trust Is Nothing Then trust = New Security.PermissionSet(Security.Permissions.PermissionState.Unrestricted)
         ' Shares the current domain's evidence. The last argument, Nothing, lists no extra fully
         ' trusted assemblies.
@@ -244,9 +248,13 @@ Public MustInherit Class RadixApplicationDescription
     Protected Friend Function CreateClientRuntimeAppDomain() As AppDomain
         Dim setup As AppDomainSetup = CreateClientRuntimeAppDomainSetup()
         Dim trust As Security.PermissionSet = Nothing
-        If AppDomain.CurrentDomain.ApplicationTrust IsNot Nothing AndAlso AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet IsNot Nothing Then
-            trust = AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet.PermissionSet
-        End If
+        Try
+            If AppDomain.CurrentDomain.ApplicationTrust IsNot Nothing AndAlso AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet IsNot Nothing Then
+                trust = AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet.PermissionSet
+            End If
+        Catch ex As NotImplementedException
+            ' Mono has no ApplicationTrust: no grant set.
+        End Try
         If trust Is Nothing Then trust = New Security.PermissionSet(Security.Permissions.PermissionState.Unrestricted)
         Dim domain As AppDomain = AppDomain.CreateDomain("ClientRuntime", AppDomain.CurrentDomain.Evidence, setup, trust, Nothing)
         Return domain

@@ -104,10 +104,14 @@ Public Class ServiceInfo
             End If
 
             Dim security As System.Security.PermissionSet = Nothing
-            If AppDomain.CurrentDomain.ApplicationTrust IsNot Nothing AndAlso _
-                AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet IsNot Nothing Then
-                security = AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet.PermissionSet
-            End If
+            Try
+                If AppDomain.CurrentDomain.ApplicationTrust IsNot Nothing AndAlso _
+                    AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet IsNot Nothing Then
+                    security = AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet.PermissionSet
+                End If
+            Catch ex As NotImplementedException
+                ' Mono has no ApplicationTrust: no grant set.
+            End Try
             ' With no ApplicationTrust on the current domain, the fallback is unrestricted
             ' permissions.
             If security Is Nothing Then
@@ -602,6 +606,8 @@ Public Class ServiceInfo
                 key.Close()
                 Throw New ApplicationException("A service with this name already exists.")
             End If
+            ' Only Windows has the service control manager; elsewhere nothing is installed or written.
+            If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Throw New ApplicationException("Failed to Open Service Control Manager")
 
             Install()
 

@@ -186,8 +186,8 @@ Namespace Install
         End Sub
 
         Public Sub StopServices(ByVal serviceName As String, ByVal timeout As TimeSpan, ByRef servicesRunning As Boolean, ByVal log As Log)
-            Using controller As New ServiceProcess.ServiceController(serviceName)
-                If (controller.Status = ServiceProcess.ServiceControllerStatus.Stopped) Then
+            Using controller As New System.ServiceProcess.ServiceController(serviceName)
+                If (controller.Status = System.ServiceProcess.ServiceControllerStatus.Stopped) Then
                     servicesRunning = False
                     WriteLogEntry(log, "Service '{0}' already stopped", serviceName)
                 Else
@@ -195,13 +195,13 @@ Namespace Install
                     WriteLogEntry(log, "Stopping service '{0}'. Current status: {1}", serviceName, controller.Status)
                     ' A service that is already stopping is only waited on and is not sent another
                     ' stop.
-                    If (controller.Status <> ServiceProcess.ServiceControllerStatus.StopPending AndAlso controller.Status <> ServiceProcess.ServiceControllerStatus.Stopped) Then
+                    If (controller.Status <> System.ServiceProcess.ServiceControllerStatus.StopPending AndAlso controller.Status <> System.ServiceProcess.ServiceControllerStatus.Stopped) Then
                         controller.Stop()
                     End If
                     'Wait until the status changes and the timeout is reached
-                    controller.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped, timeout)
+                    controller.WaitForStatus(System.ServiceProcess.ServiceControllerStatus.Stopped, timeout)
                     'Check to make sure the status change is correct. The WaitForStatus does not throw an exception if the timeoutis reached
-                    If (controller.Status <> ServiceProcess.ServiceControllerStatus.Stopped) Then
+                    If (controller.Status <> System.ServiceProcess.ServiceControllerStatus.Stopped) Then
                         Throw New TimeoutException(String.Format("Unable to stop service '{0}'. Current status: {1}.", serviceName, controller.Status))
                     End If
                     WriteLogEntry(log, "Service '{0}' stopped", serviceName)
@@ -233,19 +233,19 @@ Namespace Install
                 ' going.
                 attempt = True
                 ' A new controller is created for each attempt, so the status is read fresh.
-                Using controller As New ServiceProcess.ServiceController(serviceName)
-                    If (controller.Status = ServiceProcess.ServiceControllerStatus.Running) Then
+                Using controller As New System.ServiceProcess.ServiceController(serviceName)
+                    If (controller.Status = System.ServiceProcess.ServiceControllerStatus.Running) Then
                         WriteLogEntry(log, Logging.LogEntryTypes.Debug, "Service '{0}' already started", serviceName)
                     Else
                         WriteLogEntry(log, "Starting service '{0}'. Current status: {1}", serviceName, controller.Status)
                         Try
-                            If (controller.Status <> ServiceProcess.ServiceControllerStatus.StartPending AndAlso controller.Status <> ServiceProcess.ServiceControllerStatus.Running) Then
+                            If (controller.Status <> System.ServiceProcess.ServiceControllerStatus.StartPending AndAlso controller.Status <> System.ServiceProcess.ServiceControllerStatus.Running) Then
                                 controller.Start()
                             End If
                             'Wait until the status changes and the timeout is reached
-                            controller.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, timeout)
+                            controller.WaitForStatus(System.ServiceProcess.ServiceControllerStatus.Running, timeout)
                             'Check to make sure the status change is correct. The WaitForStatus does not throw an exception if the timeoutis reached
-                            If (controller.Status <> ServiceProcess.ServiceControllerStatus.Running) Then
+                            If (controller.Status <> System.ServiceProcess.ServiceControllerStatus.Running) Then
                                 Throw New TimeoutException(String.Format("Unable to start service '{0}'. Current status: {1}.", serviceName, controller.Status))
                             End If
                             WriteLogEntry(log, "Service '{0}' started", serviceName)

@@ -16,7 +16,7 @@ Public Class ServiceStateComponent
         ServiceUpdateTimer.Interval = ServiceRefreshIntervalDefault
         AddHandler ServiceUpdateTimer.Tick, AddressOf ServiceUpdateTimer_Tick
         Me.ServiceUpdateTimer.Enabled = False
-        ServiceController = New ServiceProcess.ServiceController
+        ServiceController = New System.ServiceProcess.ServiceController
     End Sub
     Public Sub New(ByVal container As System.ComponentModel.IContainer)
         Me.New()
@@ -35,7 +35,7 @@ Public Class ServiceStateComponent
         MyBase.Dispose(disposing)
     End Sub
     Private ServiceUpdateTimer As Timer
-    Private ServiceController As ServiceProcess.ServiceController
+    Private ServiceController As System.ServiceProcess.ServiceController
     Private _appDescr As RadixApplicationDescription
 
     <System.ComponentModel.Browsable(False)> _
@@ -97,7 +97,7 @@ Public Class ServiceStateComponent
     ''' reports Stopped.
     ''' </summary>
     Private Sub UpdateServiceInfo()
-        Dim state As ServiceProcess.ServiceControllerStatus = ServiceProcess.ServiceControllerStatus.Stopped
+        Dim state As System.ServiceProcess.ServiceControllerStatus = System.ServiceProcess.ServiceControllerStatus.Stopped
         Try
             If IsServiceInstalled Then
                 ServiceController.Refresh()
@@ -124,25 +124,25 @@ Public Class ServiceStateComponent
             OnStateChanged()
         End If
     End Sub
-    Public Function GetCurrentServiceStatus() As ServiceProcess.ServiceControllerStatus
+    Public Function GetCurrentServiceStatus() As System.ServiceProcess.ServiceControllerStatus
         RefreshState()
         Return ServiceStatus
     End Function
 
-    Private _serviceStatus As ServiceProcess.ServiceControllerStatus = ServiceProcess.ServiceControllerStatus.Stopped
+    Private _serviceStatus As System.ServiceProcess.ServiceControllerStatus = System.ServiceProcess.ServiceControllerStatus.Stopped
 
     <Browsable(False)> _
-    Public ReadOnly Property ServiceStatus() As ServiceProcess.ServiceControllerStatus
+    Public ReadOnly Property ServiceStatus() As System.ServiceProcess.ServiceControllerStatus
         Get
             Return _serviceStatus
         End Get
     End Property
-    Private Sub SetServiceStatus(ByVal value As ServiceProcess.ServiceControllerStatus)
+    Private Sub SetServiceStatus(ByVal value As System.ServiceProcess.ServiceControllerStatus)
         If Not ServiceStatus = value Then
             _serviceStatus = value
             ' Completes a restart: the first observed Stopped starts the service again.
             ' _restarting is cleared first so the start is not repeated.
-            If _serviceStatus = ServiceProcess.ServiceControllerStatus.Stopped AndAlso _restarting Then
+            If _serviceStatus = System.ServiceProcess.ServiceControllerStatus.Stopped AndAlso _restarting Then
                 _restarting = False
                 _stateChanged = True
                 StartService()

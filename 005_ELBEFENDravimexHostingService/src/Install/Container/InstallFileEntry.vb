@@ -142,7 +142,7 @@ Namespace Install.Container
 #End Region
 
         'Writes the file to the folder, retrying on failure
-        Public Sub WriteToFolder(ByVal host As IInstallHost, ByVal folderName As String)
+        Public Overloads Sub WriteToFolder(ByVal host As IInstallHost, ByVal folderName As String)
             ' With the defaults (3 attempts, 5 s delay), a failing write is tried three times with
             ' two 5 s waits. It logs 2 then 1 retries remaining, and the third exception is
             ' rethrown.

@@ -1,5 +1,4 @@
 Imports System.ComponentModel
-Imports ELBEFEN.Dravimex.Config
 
 Namespace Install.Definition.UI
 
