@@ -390,7 +390,7 @@ namespace ELBEFEN.Dravimex.Coms.ObjectModel
         protected virtual void OnDeserialize(SerializationReader reader)
         {
             int count = 0;
-            reader.BeginListContext(null, out count);
+            reader.BeginListContext(null, ref count);
             // The loop counts from 1 to count inclusive, so it still reads exactly count items.
             for (int index = 1; index <= count; index++) // NOTE: Non-zero based.
             {
@@ -414,6 +414,7 @@ namespace ELBEFEN.Dravimex.Coms.ObjectModel
         #endregion Interface IRecordObjectList
     }
 
+    [System.Serializable]
     public class VersionNewerThanExpectedException : ELBEFEN.Dravimex.Coms.Serialization.SerializableException
     {
         private static string GetMessage(Type deserializedType)
