@@ -132,19 +132,19 @@ Namespace Install
 
             Dim cmdLine As New CommandLineBuilder(args)
 
-            OpenLog(cmdLine("/LogFile:"))
+            OpenLog(cmdLine("/LogFile"))
 
             Try
                 WriteLogEntry("Performing installation from temp location")
                 WriteLogEntry("Opening installation container")
 
-                Dim installPackageFilePath As String = cmdLine.GetArgumentValue("/InstallPackageFilePath:")
+                Dim installPackageFilePath As String = cmdLine.GetArgumentValue("/InstallPackageFilePath")
 
                 Using ics As Stream = File.Open(installPackageFilePath, FileMode.Open, FileAccess.Read, FileShare.Read)
                     _installContainer = OpenInstallContainer(ics)
                     Using _installContainer
                         'Us: Determine target location
-                        Dim targetServiceExe As String = cmdLine("/TargetServiceExe:")
+                        Dim targetServiceExe As String = cmdLine("/TargetServiceExe")
 
                         ' The target folder is derived from this path, so it is required.
                         If (String.IsNullOrEmpty(targetServiceExe)) Then
@@ -235,22 +235,22 @@ Namespace Install
             _phase = InstallPhase.FinalizeInstall
 
             Dim cmdLine As New CommandLineBuilder(args)
-            OpenLog(cmdLine("/LogFile:"))
+            OpenLog(cmdLine("/LogFile"))
 
             Try
                 WriteLogEntry("Finalizing installation")
                 WriteLogEntry("Opening installation container")
 
-                Dim installPackageFilePath As String = cmdLine.GetArgumentValue("/InstallPackageFilePath:")
+                Dim installPackageFilePath As String = cmdLine.GetArgumentValue("/InstallPackageFilePath")
                 Dim deleteInstallPackageFile As Boolean
 
                 Using ics As Stream = File.Open(installPackageFilePath, FileMode.Open, FileAccess.Read, FileShare.Read)
                     _installContainer = OpenInstallContainer(ics)
                     Using _installContainer
                         'Us: Begin delete temp folder (while we're loading things and attempting to run other services, etc.)
-                        If (Not String.IsNullOrEmpty(cmdLine("/TempInstallDir:"))) Then
+                        If (Not String.IsNullOrEmpty(cmdLine("/TempInstallDir"))) Then
                             _tempCleanupWaitHandle = New System.Threading.ManualResetEvent(False)
-                            ThreadPool.QueueUserWorkItem(AddressOf BeginDeleteTempFolder, cmdLine("/TempInstallDir:"))
+                            ThreadPool.QueueUserWorkItem(AddressOf BeginDeleteTempFolder, cmdLine("/TempInstallDir"))
                         End If
 
                         WriteLogEntry("Running container entry finalization processes")

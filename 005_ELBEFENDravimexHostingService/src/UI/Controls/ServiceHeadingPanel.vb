@@ -13,16 +13,10 @@ Namespace UI.Controls
         Private _borderColor As Color = Color.Gray
         Private _color1 As Color = Color.White
         Private _color2 As Color = Color.LightGray
-        Private ReadOnly _titleLabel As Label
 
         Public Sub New()
-            Me.SetStyle(ControlStyles.ResizeRedraw Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.AllPaintingInWmPaint, True)
-            _titleLabel = New Label()
-            _titleLabel.AutoSize = True
-            _titleLabel.BackColor = Color.Transparent
-            _titleLabel.Font = New Font("Tahoma", 9.75!, FontStyle.Bold)
-            _titleLabel.Dock = DockStyle.Left
-            Me.Controls.Add(_titleLabel)
+            Me.SetStyle(ControlStyles.ResizeRedraw Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.UserPaint, True)
+            Me.Font = New Font("Tahoma", 9.75!, FontStyle.Bold)
             UpdateUIState()
         End Sub
 
@@ -86,8 +80,15 @@ Namespace UI.Controls
             If _serviceStateComp IsNot Nothing AndAlso _serviceStateComp.ApplicationDescription IsNot Nothing Then
                 title = RadixApplicationDescription.GetApplicationDescriptionText(_serviceStateComp.ApplicationDescription) & " - "
             End If
-            _titleLabel.Text = title & "Service " & ServiceStatusToolstripLabel.GetStatusText(_serviceStateComp)
+            Me.Text = title & "Service " & ServiceStatusToolstripLabel.GetStatusText(_serviceStateComp)
+            Invalidate()
         End Sub
+
+        ' The title's height plus the padding; AutoSize uses it.
+        Public Overrides Function GetPreferredSize(ByVal proposedSize As Size) As Size
+            Dim textSize As Size = TextRenderer.MeasureText(If(String.IsNullOrEmpty(Me.Text), "X", Me.Text), Me.Font)
+            Return New Size(Math.Max(proposedSize.Width, textSize.Width + Me.Padding.Horizontal), textSize.Height + Me.Padding.Vertical + 1)
+        End Function
 
         Protected Overrides Sub OnPaintBackground(ByVal e As PaintEventArgs)
             If Me.Width <= 0 OrElse Me.Height <= 0 Then Return
@@ -97,6 +98,11 @@ Namespace UI.Controls
             Using pen As New Pen(_borderColor)
                 e.Graphics.DrawLine(pen, 0, Me.Height - 1, Me.Width, Me.Height - 1)
             End Using
+        End Sub
+
+        Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+            MyBase.OnPaint(e)
+            TextRenderer.DrawText(e.Graphics, Me.Text, Me.Font, New Point(Me.Padding.Left, Me.Padding.Top), Me.ForeColor)
         End Sub
 
     End Class
