@@ -1,3 +1,4 @@
+extern alias logging;
 using System;
 using System.Drawing;
 using System.Drawing.Imaging;
@@ -8,7 +9,7 @@ using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
 using Atalasoft.Twain;
-using ELBEFEN.Dravimex.Logging.UI;
+using logging::ELBEFEN.Dravimex.Logging.UI;
 using VALDEZO.GALLENEX.Scanning;
 using VALDEZO.GALLENEX.Scanning.Common;
 using VALDEZO.GALLENEX.Scanning.Objects;
@@ -450,7 +451,7 @@ namespace Security.Tests.Jobs
         {
             Env.Registered("Clinic");
             MainForm main = Env.OpenMainForm();
-            VALDEZO.GALLENEX.Scanning.Logging.ScanLog.Instance.Write(ELBEFEN.Dravimex.Logging.Category.Create("Test"), "Job test");
+            VALDEZO.GALLENEX.Scanning.Logging.ScanLog.Instance.Write(logging::ELBEFEN.Dravimex.Logging.Category.Create("Test"), "Job test");
             Ui.Click(main, "ViewLogsMenuItem_Click");
             Form viewer = Application.OpenForms.Cast<Form>().Single(f => f.GetType().Name == "LogViewerForm");
             Assert.True(viewer.Visible);
