@@ -38,8 +38,21 @@ Namespace Hosting
                 Dim ex As InvalidOperationException = Assert.IsType(Of InvalidOperationException)(run.Failure)
                 Assert.Contains("sideways", ex.Message)
                 Assert.False(File.Exists(run.ServiceOutPath))
+                ' The host's log gets the failure, in the folder the settings name.
+                Dim logFile As String = Path.Combine(run.Folder, "Logs", "HostServiceLog.logx")
+                Dim deadline As DateTime = DateTime.Now.AddSeconds(20)
+                Do Until (File.Exists(logFile) AndAlso ReadShared(logFile).Contains("'sideways' mode")) OrElse DateTime.Now > deadline
+                    Thread.Sleep(100)
+                Loop
+                Assert.Contains("Invalid run type: sideways.", ReadShared(logFile))
             End Using
         End Sub
+
+        Private Shared Function ReadShared(ByVal path As String) As String
+            Using reader As New StreamReader(New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete))
+                Return reader.ReadToEnd
+            End Using
+        End Function
 
         ''' <summary>
         ''' An exe emitted into a temp folder, whose Main calls HostTestEntry.Main, run in a domain of
@@ -66,6 +79,12 @@ Namespace Hosting
                 setup.ConfigurationFile = configFile
                 _domain = AppDomain.CreateDomain("TestHost", Nothing, setup)
             End Sub
+
+            Public ReadOnly Property Folder As String
+                Get
+                    Return _folder
+                End Get
+            End Property
 
             Public ReadOnly Property ServiceOutPath As String
                 Get
