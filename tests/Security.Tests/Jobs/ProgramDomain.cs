@@ -43,6 +43,9 @@ namespace Security.Tests.Jobs
             File.WriteAllText(config, string.Format(ConfigText, Port));
             var setup = new AppDomainSetup { ApplicationBase = Folder, ConfigurationFile = config };
             _domain = AppDomain.CreateDomain("program-" + Port, null, setup);
+            // The program's Main starts the domain, as it does the program, so the program is its entry
+            // assembly; this run type does nothing more.
+            _domain.ExecuteAssembly(System.IO.Path.Combine(Folder, "VALDEZO.GALLENEX.Scanning.exe"), new[] { "/run:service_install" });
         }
 
         /// <summary>
