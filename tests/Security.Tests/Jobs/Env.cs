@@ -146,7 +146,7 @@ namespace Security.Tests.Jobs
         /// <summary>
         /// A PDF of the given number of blank pages (Ghostscript repairs the cross-reference table).
         /// </summary>
-        public static void Pdf(string path, int pages)
+        public static void Pdf(string path, int pages, int width, int height)
         {
             var text = new StringBuilder("%PDF-1.4\n1 0 obj << /Type /Catalog /Pages 2 0 R >> endobj\n");
             text.Append("2 0 obj << /Type /Pages /Count " + pages + " /Kids [");
@@ -154,7 +154,7 @@ namespace Security.Tests.Jobs
                 text.Append((3 + page) + " 0 R ");
             text.Append("] >> endobj\n");
             for (int page = 0; page < pages; page++)
-                text.Append((3 + page) + " 0 obj << /Type /Page /Parent 2 0 R /MediaBox [0 0 72 72] >> endobj\n");
+                text.Append((3 + page) + " 0 obj << /Type /Page /Parent 2 0 R /MediaBox [0 0 " + width + " " + height + "] >> endobj\n");
             text.Append("trailer << /Root 1 0 R >>\n%%EOF\n");
             File.WriteAllText(path, text.ToString());
         }

@@ -47,7 +47,7 @@ namespace Security.Tests.Jobs
                     Ui.Click(add, "NextBtn_Click");
                 });
                 Ui.Call(form, "RegisterDBLink_LinkClicked", null, null);
-                Assert.Contains("ZZZZ-ZZZZ-ZZZZ", refusal);
+                Assert.Equal("The registration key is not valid.", refusal);
                 Assert.Equal(new[] { "Clinic" }, AppConfig.Get().RegisteredDatabases.Select(l => l.Database.Name));
 
                 Ui.OnDialog<AddDatabasesForm>(add =>
@@ -288,7 +288,7 @@ namespace Security.Tests.Jobs
             string folder = Path.Combine(Env.Base, "Import");
             Env.Page(Path.Combine(folder, "a.bmp"), 30, 30, Color.Red, ImageFormat.Bmp);
             Env.MultiPageTiff(Path.Combine(folder, "sub", "b.tif"), 16, 8, 0x20, 0xE0);
-            Env.Pdf(Path.Combine(folder, "d.pdf"), 2);
+            Env.Pdf(Path.Combine(folder, "d.pdf"), 2, 72, 72);
             string zipped = Path.Combine(Env.Base, "Zipped");
             Env.Page(Path.Combine(zipped, "c.png"), 30, 30, Color.Blue, ImageFormat.Png);
             ZipFile.CreateFromDirectory(zipped, Path.Combine(folder, "c.zip"));
@@ -319,12 +319,15 @@ namespace Security.Tests.Jobs
             Assert.Equal(6, pagesShown);
 
             // A cancelled import adds no batch.
-            for (int page = 0; page < 300; page++)
-                Env.Page(Path.Combine(folder, "many", "p" + page + ".png"), 8, 8, Color.Green, ImageFormat.Png);
+            // (Ghostscript's pages take long enough to cancel in between.)
+            Directory.CreateDirectory(Path.Combine(folder, "long"));
+            Env.Pdf(Path.Combine(folder, "long", "long.pdf"), 40, 612, 792);
+            Env.Page(Path.Combine(folder, "long", "page.png"), 8, 8, Color.Green, ImageFormat.Png);
             Ui.OnDialog<BatchImportForm>(import =>
             {
                 Ui.Get<ComboBox>(import, "BatchTypeBox").SelectedIndex = 0;
-                Ui.Get<TextBox>(import, "ImageSourceDirectoryBox").Text = Path.Combine(folder, "many");
+                Ui.Get<TextBox>(import, "ImageSourceDirectoryBox").Text = Path.Combine(folder, "long");
+                Ui.Get<CheckBox>(import, "ImportPDFBox").Checked = true;
                 Ui.Answer("Cancel?", DialogResult.Yes);
                 Ui.Click(import, "ImportBtn_Click");
                 Ui.Click(import, "ImportBtn_Click");
@@ -452,6 +455,8 @@ namespace Security.Tests.Jobs
             Env.Registered("Clinic");
             MainForm main = Env.OpenMainForm();
             VALDEZO.GALLENEX.Scanning.Logging.ScanLog.Instance.Write(logging::ELBEFEN.Dravimex.Logging.Category.Create("Test"), "Job test");
+            // The log writes in the background.
+            Ui.Pump(() => Directory.GetFiles(Env.Base, "ScanLog.logx", SearchOption.AllDirectories).Length > 0, "the scan log");
             Ui.Click(main, "ViewLogsMenuItem_Click");
             Form viewer = Application.OpenForms.Cast<Form>().Single(f => f.GetType().Name == "LogViewerForm");
             Assert.True(viewer.Visible);
@@ -473,16 +478,8 @@ namespace Security.Tests.Jobs
             string package = Path.Combine(Env.Base, "agent.package");
             MainForm main = Env.OpenMainForm();
 
-            Ui.OnDialog<Form>(dialog =>
-            {
-                Ui.Get<OpenFileDialog>(main, "ZipFileSelectionDialog").FileName = zip;
-                dialog.DialogResult = DialogResult.OK;
-            });
-            Ui.OnDialog<Form>(dialog =>
-            {
-                Ui.Get<SaveFileDialog>(main, "InstallPackageSaveDialog").FileName = package;
-                dialog.DialogResult = DialogResult.OK;
-            });
+            Ui.OnDialog<Form>(dialog => Ui.ChooseFile(Ui.Get<OpenFileDialog>(main, "ZipFileSelectionDialog"), zip));
+            Ui.OnDialog<Form>(dialog => Ui.ChooseFile(Ui.Get<SaveFileDialog>(main, "InstallPackageSaveDialog"), package));
             Ui.Answer("Information", DialogResult.OK);
             Ui.Click(main, "CreateInstallPackageMenuItem_Click");
             Assert.True(new FileInfo(package).Length > 0);

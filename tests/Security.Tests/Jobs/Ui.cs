@@ -125,6 +125,15 @@ namespace Security.Tests.Jobs
             });
         }
 
+        /// <summary>
+        /// Types the path into the file dialog's own box and presses its Open or Save button.
+        /// </summary>
+        public static void ChooseFile(FileDialog dialog, string path)
+        {
+            Get<ComboBox>(dialog, "fileNameComboBox").Text = path;
+            Get<Button>(dialog, "openSaveButton").PerformClick();
+        }
+
         private static void Expect(Func<Form, bool> match, Action<Form> answer)
         {
             EnsureWatch();

@@ -365,6 +365,10 @@ namespace VALDEZO.GALLENEX.Scanning.UI
 
             try
             {
+                // The import has stopped. Cleared before DialogResult is set below, because Mono
+                // raises the closing events from that setter and OnClosing refuses while importing.
+                _importing = false;
+
                 // if import stopped because it was canceled, close the import form
                 if (this.Canceled)
                 {
