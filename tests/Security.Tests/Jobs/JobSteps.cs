@@ -59,6 +59,7 @@ namespace Security.Tests.Jobs
                     Ui.Answer("Un-Encrypted Url Warning", DialogResult.OK);
                     Ui.Click(add, "NextBtn_Click");
                     Ui.Pump(() => Ui.Get<object>(add, "Step").ToString() == "Step2", "the server's databases");
+                    Assert.True(Ui.Get<LoginInfoListView>(add, "SelectedLoginsList").Visible);
                     ListView list = Ui.Get<ListView>(Ui.Get<LoginInfoListView>(add, "SelectedLoginsList"), "List");
                     Assert.Equal(new[] { "Clinic", "Billing" }, list.Items.Cast<ListViewItem>().Select(i => i.Text));
                     Assert.True(list.Items[0].Checked);

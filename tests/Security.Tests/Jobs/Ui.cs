@@ -205,7 +205,19 @@ namespace Security.Tests.Jobs
                 {
                     // Answered from the message loop, so that the answer may open and answer dialogs
                     // of its own.
-                    dialog.BeginInvoke(new MethodInvoker(() => found.Answer(dialog)));
+                    dialog.BeginInvoke(new MethodInvoker(() =>
+                    {
+                        try
+                        {
+                            found.Answer(dialog);
+                        }
+                        catch (Exception ex)
+                        {
+                            lock (_expected)
+                                _unexpected.Add("answering " + dialog.GetType().Name + " failed: " + ex);
+                            dialog.DialogResult = DialogResult.Cancel;
+                        }
+                    }));
                 }
             }
         }

@@ -88,11 +88,13 @@ namespace VALDEZO.GALLENEX.Scanning.UI
                 switch (_step)
                 {
                     case Steps.Step1:
+                        StepsContainer.Panel1Collapsed = false;
                         StepsContainer.Panel2Collapsed = true;
                         break;
                     case Steps.Step2:
-                        // A SplitContainer cannot have both panels collapsed, so collapsing one
-                        // panel expands the other. Each case therefore needs to set only one flag.
+                        // .NET's SplitContainer expands one panel when the other collapses; Mono's
+                        // does not, so each case sets both flags.
+                        StepsContainer.Panel2Collapsed = false;
                         StepsContainer.Panel1Collapsed = true;
                         break;
                 }
