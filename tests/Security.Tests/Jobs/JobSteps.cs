@@ -141,6 +141,9 @@ namespace Security.Tests.Jobs
             for (int page = 0; page < 3; page++)
                 Env.Page(Path.Combine(Env.Base, "ScannerPages", "page" + page + ".png"), 60, 80 + page, Color.White, ImageFormat.Png);
             MainForm main = Env.OpenMainForm();
+            // The scanner's settings were saved before, and are loaded into it for the scan.
+            Ui.OnDialog<Form>(dialog => dialog.DialogResult = DialogResult.OK);
+            Ui.Click(main, "ScannerSettingsBtn_ButtonClick");
 
             int pagesShown = -1;
             Ui.OnDialog<ScanBatchForm>(review =>

@@ -97,6 +97,9 @@ namespace Security.Tests.Jobs
             DateTime until = DateTime.Now.AddMilliseconds(timeoutMs);
             while (!done())
             {
+                lock (_expected)
+                    if (_unexpected.Count > 0)
+                        throw new InvalidOperationException("While waiting for " + what + ": " + Report(null));
                 if (DateTime.Now > until)
                     throw new TimeoutException("Waited in vain for " + what + ". " + Report(null));
                 Application.DoEvents();
