@@ -111,6 +111,9 @@ namespace VALDEZO.GALLENEX.Scanning.UI
 			// Required for Windows Form Designer support
 			//
 			InitializeComponent();
+			// Mono's layout grows the auto-sized info panel with the box anchored inside it, over the
+			// pages; it keeps its designed height.
+			BatchInfoPanel.AutoSize = false;
 
 			// The combo items must be loaded before Batch is assigned, so that its SelectedItem
 			// assignments can find the batch's database and type.
