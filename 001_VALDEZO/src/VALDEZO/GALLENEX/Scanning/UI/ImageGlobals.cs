@@ -136,8 +136,11 @@ namespace VALDEZO.GALLENEX.Scanning.UI
                 // PrintableArea is in hundredths of an inch. Dividing by 100 matches PageUnit
                 // Inch; for example, 850 x 1100 becomes 8.5 x 11.
                 RectangleF printableArea = e.PageSettings.PrintableArea;
-                RectangleF pageBounds = new RectangleF(printableArea.X / 100, e.PageSettings.PrintableArea.Y / 100,
-                    e.PageSettings.PrintableArea.Width / 100, e.PageSettings.PrintableArea.Height / 100);
+                // Mono reports no printable area; the whole page stands in for it there.
+                if (printableArea.IsEmpty)
+                    printableArea = e.PageBounds;
+                RectangleF pageBounds = new RectangleF(printableArea.X / 100, printableArea.Y / 100,
+                    printableArea.Width / 100, printableArea.Height / 100);
                 // Physical size in inches is pixels divided by DPI. For example, 2550 px at 300
                 // dpi is 8.5 in.
                 SizeF bmSize = new SizeF(ImageToPrint.Width / (float)ImageToPrint.HorizontalResolution,
