@@ -230,6 +230,17 @@ namespace Security.Tests.Jobs
                 using (Image back = Image.FromFile(first))
                     Assert.Equal(new Size(40, 20), back.Size);
 
+                // Printing draws the page on one sheet, whatever printable area the printer reports
+                // (Mono's report none) and whether or not the page's file says its DPI.
+                using (var sheet = new Bitmap(850, 1100))
+                using (Graphics g = Graphics.FromImage(sheet))
+                {
+                    var print = new PrintPageEventArgs(g, new Rectangle(100, 100, 650, 900), new Rectangle(0, 0, 850, 1100), new PageSettings());
+                    Ui.Call(new ImagePrintDocument("Scan001.jpg", Ui.Get<Image>(form, "CurrentImage")), "OnPrintPage", print);
+                    Assert.False(print.HasMorePages);
+                    Assert.NotEqual(0, sheet.GetPixel(10, 10).A);
+                }
+
                 // Deleting a page is undone in place, and applied only on save.
                 pages.Items[1].Selected = true;
                 Ui.Click(form, "DeleteImageBtn_Click");
@@ -239,21 +250,6 @@ namespace Security.Tests.Jobs
                 pages.Items[2].Selected = true;
                 Ui.Click(form, "DeleteImageBtn_Click");
                 Assert.Equal(3, ScanBatches.GetBatchImageFilePaths(AppConfig.Get(), batch).Length);
-
-                // Printing draws the page on one sheet, whatever printable area the printer reports
-                // (Mono's report none).
-                using (var sheet = new Bitmap(850, 1100))
-                using (Graphics g = Graphics.FromImage(sheet))
-                using (var scan = new Bitmap(400, 200))
-                {
-                    scan.SetResolution(100, 100);
-                    using (Graphics s = Graphics.FromImage(scan))
-                        s.Clear(Color.Black);
-                    var print = new PrintPageEventArgs(g, new Rectangle(100, 100, 650, 900), new Rectangle(0, 0, 850, 1100), new PageSettings());
-                    Ui.Call(new ImagePrintDocument("Scan001.jpg", scan), "OnPrintPage", print);
-                    Assert.False(print.HasMorePages);
-                    Assert.Equal(255, sheet.GetPixel(500, 300).A);
-                }
 
                 Ui.Get<ComboBox>(form, "BatchTypeBox").SelectedIndex = 2;
                 Ui.Get<TextBox>(form, "BatchCommentsBox").Text = "Checked twice";

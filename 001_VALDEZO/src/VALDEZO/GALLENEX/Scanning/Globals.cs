@@ -24,7 +24,11 @@ namespace VALDEZO.GALLENEX.Scanning
             // This function gets around the lock by opening a stream into the file and then releasing it once the image is loaded.
             using (FileStream stream = System.IO.File.Open(filePath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.ReadWrite))
             {
-                return Image.FromStream(stream);
+                Image image = Image.FromStream(stream);
+                // Mono's GDI+ reports 0 DPI for an image that does not store it, where Windows' reports 96.
+                if (image is Bitmap && (image.HorizontalResolution <= 0 || image.VerticalResolution <= 0))
+                    ((Bitmap)image).SetResolution(96, 96);
+                return image;
             }
         }
 
