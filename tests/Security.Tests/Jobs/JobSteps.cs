@@ -238,7 +238,9 @@ namespace Security.Tests.Jobs
                     var print = new PrintPageEventArgs(g, new Rectangle(100, 100, 650, 900), new Rectangle(0, 0, 850, 1100), new PageSettings());
                     Ui.Call(new ImagePrintDocument("Scan001.jpg", Ui.Get<Image>(form, "CurrentImage")), "OnPrintPage", print);
                     Assert.False(print.HasMorePages);
+                    // At its size: 40 x 20 pixels at 96 DPI on a 96 DPI sheet.
                     Assert.NotEqual(0, sheet.GetPixel(10, 10).A);
+                    Assert.Equal(0, sheet.GetPixel(200, 100).A);
                 }
 
                 // Deleting a page is undone in place, and applied only on save.

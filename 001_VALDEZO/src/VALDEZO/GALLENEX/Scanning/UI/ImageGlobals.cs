@@ -151,7 +151,7 @@ namespace VALDEZO.GALLENEX.Scanning.UI
                 if (bmSize.Width <= pageBounds.Width && bmSize.Height <= pageBounds.Height)
                 {
                     // image fits on page 
-                    e.Graphics.DrawImageUnscaled(ImageToPrint, (int)pageBounds.X, (int)pageBounds.Y);
+                    DrawImageUnscaled(e.Graphics, ImageToPrint, (int)pageBounds.X, (int)pageBounds.Y);
                 }
                 else if (bmSize.Height <= pageBounds.Width && bmSize.Width <= pageBounds.Height)
                 {
@@ -161,7 +161,7 @@ namespace VALDEZO.GALLENEX.Scanning.UI
                         // A clone is rotated so that ImageToPrint keeps its orientation for later
                         // prints.
                         rotatedImage.RotateFlip(RotateFlipType.Rotate90FlipNone);
-                        e.Graphics.DrawImageUnscaled(rotatedImage, (int)pageBounds.X, (int)pageBounds.Y);
+                        DrawImageUnscaled(e.Graphics, rotatedImage, (int)pageBounds.X, (int)pageBounds.Y);
                     }
                 }
                 else
@@ -175,7 +175,7 @@ namespace VALDEZO.GALLENEX.Scanning.UI
                     if (percentNormal >= percentRotated)
                     {
                         // scale image to fit on page
-                        e.Graphics.DrawImageUnscaled(ScaleByPercent(ImageToPrint, percentNormal), (int)pageBounds.X, (int)pageBounds.Y);
+                        DrawImageUnscaled(e.Graphics, ScaleByPercent(ImageToPrint, percentNormal), (int)pageBounds.X, (int)pageBounds.Y);
                     }
                     else
                     {
@@ -183,13 +183,22 @@ namespace VALDEZO.GALLENEX.Scanning.UI
                         using (Image rotatedImage = ImageToPrint.Clone() as Image)
                         {
                             rotatedImage.RotateFlip(RotateFlipType.Rotate90FlipNone);
-                            e.Graphics.DrawImageUnscaled(ScaleByPercent(rotatedImage, percentRotated), (int)pageBounds.X, (int)pageBounds.Y);
+                            DrawImageUnscaled(e.Graphics, ScaleByPercent(rotatedImage, percentRotated), (int)pageBounds.X, (int)pageBounds.Y);
                         }
                     }
                 }
             }
             //Indicate that there are no more pages
             e.HasMorePages = false;
+        }
+
+        /// <summary>
+        /// Draws the image at its physical size (pixels / DPI) at x, y on a page measured in inches, as
+        /// Graphics.DrawImageUnscaled does on Windows; Mono's GDI+ there takes a pixel for an inch.
+        /// </summary>
+        private static void DrawImageUnscaled(Graphics graphics, Image image, int x, int y)
+        {
+            graphics.DrawImage(image, new RectangleF(x, y, image.Width / image.HorizontalResolution, image.Height / image.VerticalResolution));
         }
 
         /// <summary>
