@@ -517,6 +517,11 @@ namespace Security.Tests.Jobs
             Ui.Click(main, "TaskTrayIcon_MouseDoubleClick", tray, new MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0));
             Assert.True(main.Visible);
             Assert.False(tray.Visible);
+            // A second start of the program restores it too.
+            main.Close();
+            Assert.False(main.Visible);
+            Ui.Call(main, "OnStartupNextInstance", new object[] { null });
+            Assert.True(main.Visible);
             Ui.Set(main, "_state", Enum.Parse(Ui.Get<object>(main, "_state").GetType(), "Idle"));
             main.Close();
         }
