@@ -85,10 +85,11 @@ namespace Atalasoft.Twain
             set { _resolution = value; }
         }
 
+        /// <summary>An open source reports Source_Enabled, the state the program checks for.</summary>
         public void Open()
         {
-            if (_state < TwainState.SourceOpen)
-                _state = TwainState.SourceOpen;
+            if (_state < TwainState.Source_Enabled)
+                _state = TwainState.Source_Enabled;
         }
 
         /// <summary>Closing ends a running acquisition, which then raises AcquireCanceled.</summary>
@@ -148,7 +149,6 @@ namespace Atalasoft.Twain
             List<string> pages = Directory.GetFiles(folder)
                 .Where(f => PageExtensions.Contains(Path.GetExtension(f).ToLowerInvariant()))
                 .OrderBy(f => f, StringComparer.Ordinal).ToList();
-            _state = TwainState.Source_Enabled;
             if (ModalAcquire)
             {
                 Transfer(pages);
@@ -163,7 +163,7 @@ namespace Atalasoft.Twain
 
         private void RequireOpen()
         {
-            if (_state < TwainState.SourceOpen)
+            if (_state < TwainState.Source_Enabled)
                 throw new InvalidOperationException("The source is not open.");
         }
 
@@ -213,16 +213,16 @@ namespace Atalasoft.Twain
             }
             catch (Exception ex)
             {
-                if (_state > TwainState.SourceOpen)
-                    _state = TwainState.SourceOpen;
+                if (_state > TwainState.Source_Enabled)
+                    _state = TwainState.Source_Enabled;
                 _controller.OnTwainException(ex);
             }
         }
 
         private void EndTransfer(bool canceled)
         {
-            if (_state > TwainState.SourceOpen)
-                _state = TwainState.SourceOpen;
+            if (_state > TwainState.Source_Enabled)
+                _state = TwainState.Source_Enabled;
             if (canceled)
                 _controller.OnAcquireCanceled();
             else

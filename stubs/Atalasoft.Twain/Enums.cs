@@ -43,11 +43,10 @@ namespace Atalasoft.Twain
         TwoPass = 2,
     }
 
-    /// <summary>TWAIN session states 3 to 6.</summary>
+    /// <summary>TWAIN session states: closed, open (enabled) and transferring.</summary>
     public enum TwainState
     {
         SourceManagerOpen = 3,
-        SourceOpen = 4,
         Source_Enabled = 5,
         DataTransferReady = 6,
     }

@@ -41,7 +41,9 @@ namespace VALDEZO.GALLENEX.Scanning.UI
 			AutomaticBtn.Checked = (sched.ScheduleType == ScheduleType.Automatic);
 			IntervalBtn.Checked = (sched.ScheduleType == ScheduleType.Interval);
 			DailyBtn.Checked = (sched.ScheduleType == ScheduleType.Daily);
-			IntervalBox.Value = Math.Max(IntervalBox.Minimum, Math.Min(IntervalBox.Maximum, sched.MinuteIntervalCount));
+			// A schedule that never had an interval keeps the box's own default (60).
+			if (sched.MinuteIntervalCount > 0)
+				IntervalBox.Value = Math.Min(IntervalBox.Maximum, sched.MinuteIntervalCount);
 			DailyTimePicker.Value = DateTime.Today.Add(sched.DailyTime.TimeOfDay);
 
 			SetUIState();
