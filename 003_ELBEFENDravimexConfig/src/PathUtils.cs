@@ -213,8 +213,17 @@ public static class PathUtils
 		}
 
 		// The return value is unused; a failed call leaves hIcon zero.
-		IntPtr hImg = SHGetFileInfo(name, FILE_ATTRIBUTE_NORMAL, ref shfi,
-			(uint)Marshal.SizeOf(shfi), flags);
+		IntPtr hImg;
+		try
+		{
+			hImg = SHGetFileInfo(name, FILE_ATTRIBUTE_NORMAL, ref shfi,
+				(uint)Marshal.SizeOf(shfi), flags);
+		}
+		catch (DllNotFoundException)
+		{
+			// No Windows shell (Mono on Linux): the generic application icon stands for every type.
+			return (Icon)SystemIcons.Application.Clone();
+		}
 
 		/* Copy (clone) the returned icon to a new object, thus allowing us to clean-up properly. */
 		Icon icon = (Icon)Icon.FromHandle(shfi.hIcon).Clone();
