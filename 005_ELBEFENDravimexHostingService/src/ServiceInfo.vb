@@ -104,14 +104,10 @@ Public Class ServiceInfo
             End If
 
             Dim security As System.Security.PermissionSet = Nothing
-            Try
-                If AppDomain.CurrentDomain.ApplicationTrust IsNot Nothing AndAlso _
-                    AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet IsNot Nothing Then
-                    security = AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet.PermissionSet
-                End If
-            Catch ex As NotImplementedException
-                ' Mono has no ApplicationTrust: no grant set.
-            End Try
+            If AppDomain.CurrentDomain.ApplicationTrust IsNot Nothing AndAlso _
+                AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet IsNot Nothing Then
+                security = AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet.PermissionSet
+            End If
             ' With no ApplicationTrust on the current domain, the fallback is unrestricted
             ' permissions.
             If security Is Nothing Then
