@@ -602,6 +602,8 @@ Public Class ServiceInfo
                 key.Close()
                 Throw New ApplicationException("A service with this name already exists.")
             End If
+            ' Only Windows has the service control manager; elsewhere nothing is installed or written.
+            If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Throw New ApplicationException("Failed to Open Service Control Manager")
 
             Install()
 
