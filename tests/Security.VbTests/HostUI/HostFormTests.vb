@@ -184,6 +184,7 @@ Namespace HostUI
                 System.IO.File.Delete(configFile)
                 Directory.Delete(logFolder, True)
                 Directory.Delete(installFolder, True)
+                If Directory.GetFileSystemEntries(Path.GetDirectoryName(installFolder)).Length = 0 Then Directory.Delete(Path.GetDirectoryName(installFolder))
             End Try
         End Sub
 
