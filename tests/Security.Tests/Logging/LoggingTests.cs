@@ -62,15 +62,17 @@ namespace Security.Tests.Logging
                 IntPtr handle = owner.Handle;
                 LogEntryProvider provider = new LogEntryProvider( info, owner );
                 int uiThread = Thread.CurrentThread.ManagedThreadId;
+                List<int> eventThreads = new List<int>();
                 bool finished = false;
-                provider.NewEntriesRead += ( s, e ) => Assert.Equal( uiThread, Thread.CurrentThread.ManagedThreadId );
+                provider.NewEntriesRead += ( s, e ) => eventThreads.Add( Thread.CurrentThread.ManagedThreadId );
                 provider.ReadingFinished += ( s, e ) =>
                 {
-                    Assert.Equal( uiThread, Thread.CurrentThread.ManagedThreadId );
+                    eventThreads.Add( Thread.CurrentThread.ManagedThreadId );
                     finished = true;
                 };
                 provider.BeginRead();
                 PumpUntil( () => finished );
+                Assert.All( eventThreads, id => Assert.Equal( uiThread, id ) );
                 using ( provider.Lock() )
                     return provider.LogEntries.ToList();
             }
