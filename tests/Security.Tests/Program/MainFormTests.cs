@@ -54,6 +54,7 @@ namespace Security.Tests.Program
                 "Batch types: Registrations|Encounter Forms|Payments|Other, enabled",
             }, window);
             Assert.True(run.Join(20000), "closing the main window ends the program");
+            AppDomain.Unload(domain);
             Assert.True(File.Exists(Path.Combine(_appDir, "AppConfig.cfg")));
         }
 
