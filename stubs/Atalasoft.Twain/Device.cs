@@ -134,12 +134,12 @@ namespace Atalasoft.Twain
         }
 
         /// <summary>
-        /// Starts the transfer of the folder's pages, opening the source first when it is closed. With
-        /// ModalAcquire false it returns at once and the events come from another thread.
+        /// Starts the transfer of the folder's pages. With ModalAcquire false it returns at once and the
+        /// events come from another thread.
         /// </summary>
         public void Acquire()
         {
-            Open();
+            RequireOpen();
             string folder = Acquisition.GetPageFolder();
             if (folder == null || !Directory.Exists(folder))
                 throw new InvalidOperationException(string.Format(
