@@ -14,11 +14,18 @@ namespace Security.Tests.Coms
         {
             public readonly StringProperty Name = new StringProperty();
             public readonly IntegerProperty Count = new IntegerProperty();
+            public readonly ObjectProperty<Counter> Link = new ObjectProperty<Counter>();
 
             public Counter()
             {
                 AddProperty(1, Name);
                 AddProperty(2, Count);
+                AddProperty(3, Link);
+            }
+
+            public override string ToString()
+            {
+                return Name.Value + "=" + Count.Value + (Link.Value == null ? "" : ">" + Link.Value.Name.Value);
             }
         }
 
@@ -58,6 +65,8 @@ namespace Security.Tests.Coms
                 var doomed = host.RegisterObject<Counter>();
                 doomed.Name.Value = "doomed";
                 first.Count.Value = 1;
+                // The state of the first object refers to a later one.
+                first.Link.Value = doomed;
 
                 NetworkStream hostEnd, clientEnd;
                 LoopbackPair(out hostEnd, out clientEnd);
@@ -67,13 +76,13 @@ namespace Security.Tests.Coms
                 using (var client = new RealTimeClient(new ClientStreamCommunicator(clientEnd), TimeSpan.FromMilliseconds(50)))
                 {
                     client.DomainStateReceived += (s, e) => events.Add("state " + string.Join(",",
-                        e.Objects.Cast<Counter>().Select(c => c.Name.Value + "=" + c.Count.Value)));
+                        e.Objects.Select(o => o.ToString())));
                     client.ObjectCreated += (s, e) => events.Add("created " + ((Counter) e.Object).Name.Value);
-                    client.ObjectChanged += (s, e) => events.Add("changed " + ((Counter) e.Object).Name.Value + "=" + ((Counter) e.Object).Count.Value);
+                    client.ObjectChanged += (s, e) => events.Add("changed " + e.Object);
                     client.ObjectDisposed += (s, e) => events.Add("disposed " + ((Counter) e.Object).Name.Value);
                     client.Start();
 
-                    Assert.Equal("state first=1,doomed=0", Take(events));
+                    Assert.Equal("state first=1>doomed,doomed=0", Take(events));
 
                     // One burst: each object keeps one event, in the order the host queued them.
                     var second = new Counter();
@@ -83,7 +92,7 @@ namespace Security.Tests.Coms
                     doomed.Dispose();
 
                     Assert.Equal("created second", Take(events));
-                    Assert.Equal("changed first=2", Take(events));
+                    Assert.Equal("changed first=2>doomed", Take(events));
                     Assert.Equal("disposed doomed", Take(events));
                     Assert.Equal(new[] { "first", "second" }, client.GetObjects().Cast<Counter>().Select(c => c.Name.Value).OrderBy(n => n));
                 }
