@@ -276,7 +276,8 @@ Namespace Install
 
                             Try
                                 Dim psi As ProcessStartInfo = New ProcessStartInfo(uiExePath)
-                                psi.UseShellExecute = True
+                                ' Mono runs an .exe itself; its shell would hand it to the desktop.
+                                psi.UseShellExecute = Type.GetType("Mono.Runtime") Is Nothing
 
                                 Dim proc As New Process
                                 proc.StartInfo = psi
@@ -400,7 +401,7 @@ Namespace Install
         End Property
         Public Shared ReadOnly Property InstallSubFolder As String
             Get
-                Return ".\Installs"
+                Return "." & Path.DirectorySeparatorChar & "Installs"
             End Get
         End Property
         Public Shared ReadOnly Property InstallLogFileName As String
