@@ -127,7 +127,8 @@ namespace Security.Tests.Coms
                 string url = "tcp://127.0.0.1:" + relayPort;
                 Assert.Equal("through relay", CallThrough(new SocketRadixConnection("RelayTests", url, 7)));
                 Assert.Equal("through relay", CallThrough(new SocketRadixConnection(descriptor, url)));
-                Assert.ThrowsAny<Exception>(() => CallThrough(new SocketRadixConnection("RelayTests", url, 8)));
+                var unknown = new SocketRadixConnection("RelayTests", url, 8);
+                Assert.Throws<RadixConnection.ConnectionFailedException>(() => CallThrough(unknown));
             }
         }
     }
