@@ -174,9 +174,11 @@ namespace Security.Tests.Jobs
             // The scanner stops after its second page until the user has cancelled.
             var secondPage = new ManualResetEvent(false);
             var cancelled = new ManualResetEvent(false);
+            var scannerCancelled = new ManualResetEvent(false);
             int pages = 0;
             Ui.Click(main, "batchTypeItem_Click", Ui.Get<ToolStripDropDownButton>(main, "StartScanBatchBtn").DropDownItems[0]);
-            Ui.Get<TwainController>(main, "_scanController").ImageAcquired += (sender, e) =>
+            TwainController controller = Ui.Get<TwainController>(main, "_scanController");
+            controller.ImageAcquired += (sender, e) =>
             {
                 if (++pages == 2)
                 {
@@ -184,19 +186,31 @@ namespace Security.Tests.Jobs
                     cancelled.WaitOne(30000);
                 }
             };
+            controller.AcquireCanceled += (sender, e) => scannerCancelled.Set();
             Ui.Pump(() => secondPage.WaitOne(0), "two pages");
-            bool reviewed = false;
+            int reviews = 0;
             Ui.OnDialog<ScanBatchForm>(review =>
             {
-                reviewed = true;
+                reviews++;
+                // The scanner takes the cancel at its next page and reports it while the batch is
+                // reviewed; that finishes nothing more, and the batch is not saved again.
+                FileInfo saved = new DirectoryInfo(Path.Combine(Env.Base, "Batches"))
+                    .GetFiles(Ui.Get<ScanBatch>(review, "Batch").ID.Value + "*", SearchOption.AllDirectories).Single();
+                saved.LastWriteTime = new DateTime(2000, 1, 1);
+                cancelled.Set();
+                Ui.Pump(() => scannerCancelled.WaitOne(0), "the scanner's cancel");
+                Application.DoEvents();
+                saved.Refresh();
+                Assert.Equal(2000, saved.LastWriteTime.Year);
                 review.Close();
             });
             Ui.Click(main, "CancelScanningBtn_Click");
-            cancelled.Set();
-            Ui.Pump(() => reviewed && Env.State(main) == "Idle", "the cancelled batch");
+            Ui.Pump(() => reviews > 0 && Env.State(main) == "Idle", "the cancelled batch");
 
             ScanBatch batch = Assert.Single(ScanBatches.LoadBatchList(VALDEZO.GALLENEX.Scanning.Common.ScanBatch.Statuses.Pending));
             Assert.Equal(2, ScanBatches.GetBatchImageFilePaths(AppConfig.Get(), batch).Length);
+            Assert.Equal(1, reviews);
+            Assert.Single(Ui.Get<BatchListView>(main, "PendingBatchListView").Batches);
             main.Close();
         }
 

@@ -1213,7 +1213,8 @@ namespace VALDEZO.GALLENEX.Scanning.UI
         /// <summary>
         /// Marks the batch Pending, adds it to the top of the list and opens it for review. The
         /// finally block always clears the batch and controller and returns to Idle, even if saving
-        /// or opening fails.
+        /// or opening fails; the controller stays until the review closes, so the scanner is still
+        /// told to cancel.
         /// </summary>
         private void FinishScanBatch()
         {
@@ -1234,7 +1235,12 @@ namespace VALDEZO.GALLENEX.Scanning.UI
 
                     RestoreApplication();
                     PendingBatchListView.AddBatch(0, _currentScanBatch, true);
-                    OpenPendingBatch(_currentScanBatch);
+                    // The scan is over before the review opens, so a cancel that the scanner reports
+                    // while it is open finds nothing to finish.
+                    ScanBatch batch = _currentScanBatch;
+                    _currentScanBatch = null;
+                    CurrentState = States.Idle;
+                    OpenPendingBatch(batch);
                 }
             }
             catch (Exception ex)
