@@ -158,6 +158,12 @@ Namespace Install
                         ' servicesStopped reports whether any service was stopped, so the failure
                         ' path below restarts them only in that case.
                         InstallTools.StopServices(New FileInfo(targetServiceExe), TimeSpan.FromMinutes(5), servicesStopped, _installLog)
+                        ' The process that started the install, when it allowed it (the service
+                        ' with an update it fetched), ends here as a stopped service does.
+                        If (Not String.IsNullOrEmpty(cmdLine("/SourcePID"))) Then
+                            WriteLogEntry("Stopping source process")
+                            InstallTools.EndSourceProcess(CInt(cmdLine("/SourcePID")), cmdLine("/SourceProcModule"), _installLog)
+                        End If
 
                         WriteLogEntry("Creating service hold file")
                         ' The hold file is created before the main executable is deleted. Per the

@@ -111,6 +111,28 @@ Namespace Install
         End Function
 
         ''' <summary>
+        ''' Ends the process with this id when its main module is moduleFilePath (under Mono that is
+        ''' the runtime, so any process it runs matches). A process already gone is left at that.
+        ''' </summary>
+        Public Sub EndSourceProcess(ByVal processID As Integer, ByVal moduleFilePath As String, ByVal log As Log)
+            Try
+                Using process As System.Diagnostics.Process = System.Diagnostics.Process.GetProcessById(processID)
+                    If (String.Equals(process.MainModule.FileName, moduleFilePath, StringComparison.OrdinalIgnoreCase)) Then
+                        WriteLogEntry(log, "Attempting KILL of source process {0} ({1})", processID, moduleFilePath)
+                        process.Kill()
+                        process.WaitForExit(10000)
+                    Else
+                        WriteLogEntry(log, "Process {0} is not the source process ({1}); left running", processID, moduleFilePath)
+                    End If
+                End Using
+            Catch ex As ArgumentException
+                WriteLogEntry(log, "Source process {0} already ended", processID)
+            Catch ex As Exception
+                WriteLogEntry(log, Logging.LogEntryTypes.Errors, "Unable to end source process {0}: {1}", processID, ex.Message)
+            End Try
+        End Sub
+
+        ''' <summary>
         ''' attempts counts the first try. The delay is only slept between tries, and at least one
         ''' try is made even if attempts is zero or less.
         ''' </summary>

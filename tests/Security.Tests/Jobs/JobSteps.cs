@@ -459,6 +459,57 @@ namespace Security.Tests.Jobs
             Assert.True(Directory.Exists(ScanBatches.GetBatchImageDirectory(AppConfig.Get(), accepted)));
         }
 
+        /// <summary>
+        /// The upload service, run as a user runs it (its own process, /run:debug), installs the newer
+        /// package the server offers; the install ends that process before it replaces its files.
+        /// </summary>
+        public static void UploadServiceInstallsUpdate(int port)
+        {
+            Env.StartServer(port);
+            Env.Register();
+            string update = Path.Combine(Env.Base, "Update");
+            Directory.CreateDirectory(update);
+            foreach (string file in Directory.GetFiles(Env.Base).Where(f => f.EndsWith(".dll") || f.EndsWith(".exe")))
+                File.Copy(file, Path.Combine(update, Path.GetFileName(file)));
+            File.WriteAllText(Path.Combine(update, "marker.txt"), "update");
+            ZipFile.CreateFromDirectory(update, update + ".zip");
+            InstallTools.CreateInstallPackage(update + ".zip", Path.Combine(Env.Base, "Server", "ScanningAgent-99.0.0.0.package"), "VALDEZO.GALLENEX.Scanning.exe");
+
+            var start = new System.Diagnostics.ProcessStartInfo(Path.Combine(Env.Base, "VALDEZO.GALLENEX.Scanning.exe"), "/run:debug")
+            {
+                UseShellExecute = false,
+                WorkingDirectory = Env.Base,
+                RedirectStandardOutput = true,
+                RedirectStandardError = true,
+            };
+            using (System.Diagnostics.Process service = System.Diagnostics.Process.Start(start))
+            {
+                service.BeginOutputReadLine();
+                service.BeginErrorReadLine();
+                try
+                {
+                    string log = string.Empty;
+                    DateTime until = DateTime.Now.AddSeconds(60);
+                    while (!log.Contains("Installation completed successfully") && DateTime.Now < until)
+                    {
+                        Thread.Sleep(500);
+                        string[] logs = Directory.Exists(Path.Combine(Env.Base, "Installs"))
+                            ? Directory.GetFiles(Path.Combine(Env.Base, "Installs"), "Install.logx", SearchOption.AllDirectories) : new string[0];
+                        log = string.Join("\n", logs.Select(File.ReadAllText));
+                    }
+                    Assert.Contains("Installation completed successfully", log);
+                    Assert.True(service.WaitForExit(10000), "the service that started the install has ended");
+                }
+                finally
+                {
+                    if (!service.HasExited)
+                        service.Kill();
+                }
+            }
+            Assert.Equal("update", File.ReadAllText(Path.Combine(Env.Base, "marker.txt")));
+            Assert.Equal(1, Env.ServerCalls("CheckForInstallUpdate"));
+        }
+
         public static void ApplicationSettings(int port)
         {
             LoginInfo clinic = Env.Registered("Clinic");

@@ -24,6 +24,7 @@ namespace Security.Tests.Jobs
         [Fact] public void AcceptAndDeleteFromList() { Run(nameof(JobSteps.AcceptAndDeleteFromList)); }
         [Fact] public void UploadNow() { Run(nameof(JobSteps.UploadNow)); }
         [Fact] public void UploadService() { Run(nameof(JobSteps.UploadService)); }
+        [Fact] public void UploadServiceInstallsUpdate() { Run(nameof(JobSteps.UploadServiceInstallsUpdate)); }
         [Fact] public void ApplicationSettings() { Run(nameof(JobSteps.ApplicationSettings)); }
         [Fact] public void ViewLogs() { Run(nameof(JobSteps.ViewLogs)); }
         [Fact] public void CreateInstallPackage() { Run(nameof(JobSteps.CreateInstallPackage)); }

@@ -315,6 +315,8 @@ namespace VALDEZO.GALLENEX.Scanning.Service
 
                                     InstallerOptions options = new InstallerOptions(Guid.NewGuid().ToString("N"), installFile);
                                     options.DeleteInstallPackageFile = true;
+                                    // The install's next phase ends this process before it replaces its files.
+                                    options.AllowSourceProcessShutdown = true;
                                     Installer.InitiateInstall(options);
                                     return; // This one call will "fix" everything.
                                 }
