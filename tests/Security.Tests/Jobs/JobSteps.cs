@@ -479,13 +479,9 @@ namespace Security.Tests.Jobs
             {
                 UseShellExecute = false,
                 WorkingDirectory = Env.Base,
-                RedirectStandardOutput = true,
-                RedirectStandardError = true,
             };
             using (System.Diagnostics.Process service = System.Diagnostics.Process.Start(start))
             {
-                service.BeginOutputReadLine();
-                service.BeginErrorReadLine();
                 try
                 {
                     string log = string.Empty;
