@@ -86,6 +86,10 @@ namespace Security.Tests.Jobs
                 {
                     failure = ex.ToString();
                 }
+                // The stand-in server stops with the step, not while the domain unloads (its
+                // sockets' last work would then run in a domain that is going away).
+                if (Env.Server != null)
+                    Env.Server.Dispose();
                 failure = Ui.Report(failure);
             });
             thread.IsBackground = true;
