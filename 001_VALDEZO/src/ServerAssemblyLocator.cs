@@ -483,7 +483,8 @@ internal class ServerAssemblyLocator
             foreach (string configPath in ServerAssemblyLocator.GetConfigAssemblyPaths())
             {
                 // Enumerate config folders
-                AddAssemblies(configPath, false, files, fileDict);
+                if (Directory.Exists(configPath))
+                    AddAssemblies(configPath, false, files, fileDict);
             }
 
             // Return list
@@ -549,8 +550,8 @@ internal class ServerAssemblyLocator
 
             // Add file
             assemblyList.Add(fi.FullName);
-            // A configured folder that does not exist makes GetFiles throw, because only the bin
-            // folder is checked with Directory.Exists.
+            // Callers check bin and configured folders with Directory.Exists before calling, so
+            // GetFiles is not reached for a missing folder.
             assemblyDict.Add(fileName, fi.FullName);
         }
 
