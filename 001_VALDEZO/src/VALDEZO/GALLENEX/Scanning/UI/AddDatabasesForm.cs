@@ -237,7 +237,7 @@ namespace VALDEZO.GALLENEX.Scanning.UI
                 case Steps.Step2:
 
                     BackBtn.Enabled = !Waiting;
-                    NextBtn.Enabled = true;
+                    NextBtn.Enabled = !Waiting;
                     NextBtn.Text = "Finish";
 
                     break;
@@ -261,7 +261,7 @@ namespace VALDEZO.GALLENEX.Scanning.UI
             {
                 using (BeginWait())
                 {
-                    // Recomputes NextBtn.Enabled before trusting it. In step 1 this refuses a
+                    // Recomputes NextBtn.Enabled before trusting it. In either step this refuses a
                     // second submission while Waiting is set.
                     SetStepState();
 
