@@ -263,6 +263,10 @@ namespace Security.Tests.Jobs
                 Assert.Equal(new[] { "Image 1", "Image 3" }, pages.Items.Cast<ListViewItem>().Select(i => i.Text));
                 Ui.Click(form, "UndoImageDeleteBtn_Click");
                 Assert.Equal(new[] { "Image 1", "Image 2", "Image 3" }, pages.Items.Cast<ListViewItem>().Select(i => i.Text));
+                // Delete typed in the zoom box edits its text; no page goes.
+                Ui.Get<ToolStripComboBox>(form, "ZoomLevelBox").Focus();
+                Ui.Call(form, "OnKeyDown", new KeyEventArgs(Keys.Delete));
+                Assert.Equal(3, pages.Items.Count);
                 pages.Items[2].Selected = true;
                 Ui.Click(form, "DeleteImageBtn_Click");
                 Assert.Equal(3, ScanBatches.GetBatchImageFilePaths(AppConfig.Get(), batch).Length);

@@ -503,10 +503,10 @@ namespace VALDEZO.GALLENEX.Scanning.UI
 			{
 				case System.Windows.Forms.Keys.Delete:
 					// With KeyPreview set, the form sees these keys before child controls. They
-					// are ignored while the comments box has focus, so Delete and Ctrl+Z keep
-					// editing text there. The click handlers are called directly with null
+					// are ignored while the comments box or zoom box has focus, so Delete and Ctrl+Z
+					// keep editing text there. The click handlers are called directly with null
 					// arguments.
-					if (!BatchCommentsBox.Focused && this.DeleteImageBtn.Enabled && this.DeleteImageBtn.Available)
+					if (!BatchCommentsBox.Focused && !ZoomLevelBox.Focused && this.DeleteImageBtn.Enabled && this.DeleteImageBtn.Available)
 					{
 						this.DeleteImageBtn_Click(null, null);
 						e.SuppressKeyPress = true;
@@ -514,7 +514,7 @@ namespace VALDEZO.GALLENEX.Scanning.UI
 					}
 					break;
 				case System.Windows.Forms.Keys.Control | System.Windows.Forms.Keys.Z:
-					if (!BatchCommentsBox.Focused && this.UndoImageDeleteBtn.Enabled && this.UndoImageDeleteBtn.Available)
+					if (!BatchCommentsBox.Focused && !ZoomLevelBox.Focused && this.UndoImageDeleteBtn.Enabled && this.UndoImageDeleteBtn.Available)
 					{
 						this.UndoImageDeleteBtn_Click(null, null);
 						e.SuppressKeyPress = true;
@@ -1081,8 +1081,9 @@ namespace VALDEZO.GALLENEX.Scanning.UI
 					catch
 					{
 						// Any failure during the move restores the old selection. The exception
-						// does not reach ShowError.
+						// is then passed on to ShowError.
 						RestoreDatabaseSelection();
+						throw;
 					}
 				}
 			}
