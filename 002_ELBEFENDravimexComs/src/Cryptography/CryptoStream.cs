@@ -104,13 +104,14 @@ namespace ELBEFEN.Dravimex.Coms.Cryptography {
         }
 
         /// <summary>
-        /// The stream is closed first, and failures while closing are swallowed, so the plaintext
+        /// Pending data is written, then the stream is closed, and failures while closing are swallowed, so the plaintext
         /// buffers below are still cleared. They are wiped because they hold decrypted or
         /// not-yet-encrypted data.
         /// </summary>
         protected override void OnDispose() {
             try {
                 // release managed resources here:
+                Flush(true);
             } finally {
                 // release unmanaged resources here:
                 try {
@@ -359,7 +360,7 @@ namespace ELBEFEN.Dravimex.Coms.Cryptography {
                     }
                 }
 
-                // A zero-byte read, including a failed async EndRead, marks end of stream. The
+                // A zero-byte read marks end of stream. The
                 // count read so far is still returned and may be short of a whole block.
                 if (byteCount == 0) {
                     _eof.Value = true;
@@ -407,7 +408,7 @@ namespace ELBEFEN.Dravimex.Coms.Cryptography {
 
             /// <summary>
             /// This resumes ReadInputBlocks with the completed byte count. An EndRead failure is
-            /// turned into 0, which the caller treats as end of stream.
+            /// passed to the read context that started the read.
             /// </summary>
             public void StreamReadAsyncCallback(IAsyncResult result) {
                 // Note: If a delegate with an operation fails due to some exception, the exception is not passed on
@@ -418,15 +419,14 @@ namespace ELBEFEN.Dravimex.Coms.Cryptography {
                 try {
                     ReadInputBlocksState state = (ReadInputBlocksState)result.AsyncState;
 
-                    int byteCount = 0;
-                    try {
-                        byteCount = _stream.EndRead(result);
-                    } catch { // Exceptions are ignored since we'll notify the caller through the passed-in callback
-                        byteCount = 0;
-                    }
+                    int byteCount = _stream.EndRead(result);
 
                     Owner.ReadInputBlocks(state.TotalBlockSize, state.TotalRead, byteCount, state.Callback, state.CallbackState);
-                } catch {
+                } catch (Exception ex) { // Exceptions are passed to the read context that started the read
+                    EnsureDecryptedBufferSizeState ensureState = CallbackState as EnsureDecryptedBufferSizeState;
+                    BeginReadNextChunkState chunkState = ensureState != null ? ensureState.CallbackState as BeginReadNextChunkState : null;
+                    if (chunkState != null)
+                        chunkState.ReadContext.SetResult(ex);
                 }
             }
         }
@@ -468,7 +468,10 @@ namespace ELBEFEN.Dravimex.Coms.Cryptography {
                 try {
                     EnsureDecryptedBufferSizeState state = (EnsureDecryptedBufferSizeState)callbackState;
                     Owner.EnsureDecryptedBufferSize(state.BufferSize, result, state.Callback, state.CallbackState);
-                } catch {
+                } catch (Exception ex) {
+                    BeginReadNextChunkState chunkState = CallbackState as BeginReadNextChunkState;
+                    if (chunkState != null)
+                        chunkState.ReadContext.SetResult(ex);
                 }
             }
         }
@@ -536,7 +539,7 @@ namespace ELBEFEN.Dravimex.Coms.Cryptography {
                     }
                 }
 
-                // End of stream, or a read failure, ends the loop with false. Later calls see _eof
+                // End of stream ends the loop with false. Later calls see _eof
                 // and do not read again.
                 if (readCount == 0) {
                     _eof.Value = true;
@@ -651,7 +654,8 @@ namespace ELBEFEN.Dravimex.Coms.Cryptography {
                     SkipPaddingResult = new ProcessingVariableState<bool>(result);
 
                     Owner.BeginReadNextChunk(this);
-                } catch {
+                } catch (Exception ex) {
+                    ReadContext.SetResult(ex);
                 }
             }
 
@@ -667,7 +671,8 @@ namespace ELBEFEN.Dravimex.Coms.Cryptography {
                     BufferSizeReadResult = new ProcessingVariableState<bool>(result);
 
                     Owner.BeginReadNextChunk(this);
-                } catch {
+                } catch (Exception ex) {
+                    ReadContext.SetResult(ex);
                 }
             }
 
@@ -683,7 +688,8 @@ namespace ELBEFEN.Dravimex.Coms.Cryptography {
                     ChunkSizeReadResult = new ProcessingVariableState<bool>(result);
 
                     Owner.BeginReadNextChunk(this);
-                } catch {
+                } catch (Exception ex) {
+                    ReadContext.SetResult(ex);
                 }
             }
         }
