@@ -219,9 +219,9 @@ namespace ELBEFEN.Dravimex.DataObjects {
             return 1;
         }
         int CompareTo(UID otherId) {
-            // Empty sorts first, but two Empty values still return -1 here rather than 0.
+            // Empty sorts first, and two Empty values compare equal.
             if (this.IsEmpty)
-                return -1;
+                return otherId.IsEmpty ? 0 : -1;
             if (otherId.IsEmpty)
                 return +1;
 
@@ -266,7 +266,7 @@ namespace ELBEFEN.Dravimex.DataObjects {
                 return 0;
 
             // The hash uses only the first 4 bytes, which come from the random Guid part.
-            return Math.Abs(BitConverter.ToInt32(_id, 0));
+            return BitConverter.ToInt32(_id, 0) & 0x7FFFFFFF;
         }
 
         public static readonly UID Empty = new UID();
