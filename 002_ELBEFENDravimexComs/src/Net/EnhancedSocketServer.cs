@@ -518,9 +518,17 @@ namespace ELBEFEN.Dravimex.Coms.Net
             if (_active.ToggleValue(true))
             {
                 OnBeforeStart();
-                lock (_listeners)
-                    foreach (ListenerState state in _listeners)
-                        state.Start();
+                try
+                {
+                    lock (_listeners)
+                        foreach (ListenerState state in _listeners)
+                            state.Start();
+                }
+                catch
+                {
+                    Stop();
+                    throw;
+                }
                 // A zero or negative interval leaves periodic checks off.
                 if (PingCheckInterval > TimeSpan.Zero)
                     StartPingCheckTimer();
@@ -1066,6 +1074,7 @@ namespace ELBEFEN.Dravimex.Coms.Net
                     catch
                     {
                         Stop();
+                        throw;
                     }
                 }
             }
