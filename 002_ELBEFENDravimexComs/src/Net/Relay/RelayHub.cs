@@ -32,6 +32,12 @@ namespace ELBEFEN.Dravimex.Coms.Net.Relay
                     _point1 = _provider1.OpenRelayPoint();
                     _point2 = _provider2.OpenRelayPoint();
 
+                    if (Disposed)
+                    {
+                        Dispose(true);
+                        return;
+                    }
+
                     _point1.SetRelayHub(this);
                     _point2.SetRelayHub(this);
 
