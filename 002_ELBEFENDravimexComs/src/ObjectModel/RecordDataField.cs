@@ -30,8 +30,8 @@ namespace ELBEFEN.Dravimex.Coms.ObjectModel
         }
 
         /// <summary>
-        /// Each call assigns a new record, which always counts as a change.
+        /// Assigns a new record only when the field holds none, which counts as a change.
         /// </summary>
-        public void EnsureInstance() { Value = new TRecord(); }
+        public void EnsureInstance() { if (Value == null) Value = new TRecord(); }
     }
 }
