@@ -164,9 +164,9 @@ namespace ELBEFEN.Dravimex.Coms.ObjectModel
         {
             public int Compare(FieldInfo x, FieldInfo y)
             {
-                // The ordinal-culture comparison of names fixes the stream order for fields.
+                // The invariant-culture comparison of names fixes the stream order for fields.
                 // Changing it would reorder data that is already stored.
-                return x.Name.CompareTo(y.Name);
+                return String.Compare(x.Name, y.Name, StringComparison.InvariantCulture);
             }
         }
 
