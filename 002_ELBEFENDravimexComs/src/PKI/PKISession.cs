@@ -149,8 +149,9 @@ namespace ELBEFEN.Dravimex.Coms.PKI
                 //Verify that the issuing CA is legitimate and its certificate is not expired
                 CertificateAuthority issuingCA = certificate.Issuer;
 
-                //If the CA has no signing certificate then we don't trust it
-                if (issuingCA.CASigningCertificate == null)
+                //If the CA has no signing certificate, or its signing certificate is this
+                //  same untrusted certificate, then we don't trust it
+                if (issuingCA.CASigningCertificate == null || issuingCA.CASigningCertificate.Equals(certificate))
                 {
                     issues |= CertificateValidationIssues.IssuerNotTrusted;
                 }
