@@ -50,6 +50,7 @@ namespace ELBEFEN.Dravimex.Coms
         private static ConnectionContextInfo _currentRemoteContext;
 
         private object _connectLock = new object();
+        private ConnectionContext _claimedHostContext;
         private TSTimeSpan _checkConnectionInterval = new TSTimeSpan(
             DefaultCheckConnectionInterval);
         private TSTimeSpan _checkConnectionPingTimeout = new TSTimeSpan(
@@ -1740,9 +1741,13 @@ namespace ELBEFEN.Dravimex.Coms
             }
             else
             {
-                if (IsHostConnection)
+                lock (_connectLock)
                 {
-                    doConnect = true;
+                    if (IsHostConnection && _claimedHostContext != connectionCtx)
+                    {
+                        _claimedHostContext = connectionCtx;
+                        doConnect = true;
+                    }
                 }
             }
 
