@@ -244,7 +244,7 @@ namespace ELBEFEN.Dravimex.Coms
                 SSLMode remoteMode = (SSLMode)sslModeByte;
                 switch (remoteMode)
                 {
-                    case SSLMode.None: this._sslMode = SSLMode.None; break;
+                    case SSLMode.None: if (this.SSLMode != SSLMode.None) { throw new InvalidEncryptionSupportException("The server only supports an encrypted session."); } break;
                     case SSLMode.EncryptionOnly: if (this.SSLMode == SSLMode.None) { this._sslMode = SSLMode.EncryptionOnly; } break;
                     case SSLMode.Standard: if ((this.SSLMode != SSLMode.Standard) && (this.HostSSLCertificate == null)) { throw new InvalidEncryptionSupportException("The server does not support this level of encryption."); } else { this._sslMode = SSLMode.Standard; } break;
                 }
