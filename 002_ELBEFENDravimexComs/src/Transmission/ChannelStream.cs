@@ -561,7 +561,7 @@ namespace ELBEFEN.Dravimex.Coms.Transmission
             // Empty packets without IsFinished are dropped, so no zero-length entry ever reaches a
             // reader.
             if (close || ((data != null) && (data.Length > 0)))
-                EnqueueReadData(new ReadPacketData(data), close);
+                EnqueueReadData(((data != null) && (data.Length > 0)) ? new ReadPacketData(data) : null, close);
         }
 
         private void SetReadException(Exception ex)
