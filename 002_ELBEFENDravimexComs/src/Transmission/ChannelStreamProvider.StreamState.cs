@@ -234,6 +234,7 @@ namespace ELBEFEN.Dravimex.Coms.Transmission
 			public IAsyncResult BeginAcceptRemoteChannel(AsyncCallback callback, object state)
 			{
 				AcceptRemoteChannelAyncContext context = null;
+				bool completeNow = false;
 
 				lock (_channelWaitLock)
 				{
@@ -246,6 +247,7 @@ namespace ELBEFEN.Dravimex.Coms.Transmission
 					{
 						context.InternalCompletedSynchronously = true;
 						context.Result = _pendingAcceptRemoteChannels.Dequeue();
+						completeNow = true;
 					}
 					else
 					{
@@ -253,7 +255,7 @@ namespace ELBEFEN.Dravimex.Coms.Transmission
 					}
 				}
 
-				if (context.Result != null)
+				if (completeNow)
 				{
 					context.SignalComplete();
 				}
