@@ -602,7 +602,7 @@ namespace ELBEFEN.Dravimex.Coms.Transmission
                     state.PacketSize = BitConverter.ToInt32(state.PacketHeader, sizeof(Int32) + sizeof(Byte)) - PacketHeaderLength;
 
                     // Build a new packet buffer
-                    state.PacketBuffer = new byte[state.PacketSize];
+                    state.PacketBuffer = new byte[Math.Min(state.PacketSize, ChannelStream.WriteBufferSize)];
                     state.PacketOffset = 0;
 
                     // Dolphins? Sharks?  No we are packets!
@@ -615,8 +615,12 @@ namespace ELBEFEN.Dravimex.Coms.Transmission
                 // Drop into packet read mode?
                 if (state.ReadingPacket)
                 {
+                    // Grow the packet buffer only as data actually arrives
+                    if (state.PacketOffset == state.PacketBuffer.Length)
+                        Array.Resize(ref state.PacketBuffer, (int)Math.Min((long)state.PacketSize, 2L * state.PacketBuffer.Length));
+
                     // Begin next packet chunk read
-                    state.Stream.BeginRead(state.PacketBuffer, state.PacketOffset, state.PacketSize - state.PacketOffset, ReadCallback, state);
+                    state.Stream.BeginRead(state.PacketBuffer, state.PacketOffset, state.PacketBuffer.Length - state.PacketOffset, ReadCallback, state);
                     return;
                 }
 
@@ -752,18 +756,21 @@ namespace ELBEFEN.Dravimex.Coms.Transmission
                     int length = reader.ReadInt32();
 
                     // Read Data
-                    byte[] data = new byte[length];
+                    byte[] data = new byte[Math.Min(length, ChannelStream.WriteBufferSize)];
                     int offset = 0;
                     int actual;
 
-                    actual = channel.Read(data, offset, length - offset);
+                    actual = channel.Read(data, offset, data.Length - offset);
                     while (actual > 0)
                     {
                         offset += actual;
                         if (offset == length)
                             break;
 
-                        actual = channel.Read(data, offset, length - offset);
+                        if (offset == data.Length)
+                            Array.Resize(ref data, (int)Math.Min((long)length, 2L * data.Length));
+
+                        actual = channel.Read(data, offset, data.Length - offset);
                     }
 
                     // Write back
