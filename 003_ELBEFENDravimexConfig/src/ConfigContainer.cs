@@ -31,10 +31,10 @@ namespace ELBEFEN.Dravimex.Config
             }
             else
             {
-                // Under ASP.NET the root web.config is opened; otherwise the executable's own
+                // Under ASP.NET the application's web.config is opened; otherwise the executable's own
                 // .exe.config is used.
                 if (HostingEnvironment.IsHosted)
-                    temp = WebConfigurationManager.OpenWebConfiguration(null);
+                    temp = WebConfigurationManager.OpenWebConfiguration("~");
                 else
                     temp = ConfigurationManager.OpenExeConfiguration(ConfigurationUserLevel.None);
             }
