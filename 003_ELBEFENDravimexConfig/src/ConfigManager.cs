@@ -270,7 +270,8 @@ namespace ELBEFEN.Dravimex.Config
 			if (configObjAttrib == null) throw new InvalidOperationException();
 
 			string defaultConfigKeyCategory = configObjAttrib.DefaultConfigKeyCategory;
-			foreach (var field in type.GetFields(StaticBindingFlags))
+			for (var searchType = type; searchType != null && searchType != typeof(object); searchType = searchType.BaseType)
+			foreach (var field in searchType.GetFields(StaticBindingFlags))
 			{
 				ConfigPropertyAttribute propAttrib;
 				if (ConfigPropertyAttribute.IsConfigProperty(field, out propAttrib))
@@ -287,8 +288,6 @@ namespace ELBEFEN.Dravimex.Config
 					}
 				}
 			}
-			if (type.BaseType != null && type.BaseType != typeof(object))
-				return LoadConfigProperty(type.BaseType, configKey);
 			return null;
 		}
 
@@ -487,9 +486,9 @@ namespace ELBEFEN.Dravimex.Config
 				}
 			}
 
-			// Abstract types do not recurse; their subclasses reach the shared base fields through
-			// their own walk.
-			if (!type.IsAbstract && type.BaseType != null && type.BaseType != typeof(object))
+			// Abstract types resolved directly do not recurse; their subclasses reach the shared base
+			// fields through their own walk.
+			if ((ignoreAbstract || !type.IsAbstract) && type.BaseType != null && type.BaseType != typeof(object))
 				ResolveConfigFields(moduleAttrib, configCategory, type.BaseType, false, true, modules);
 		}
 
@@ -499,10 +498,12 @@ namespace ELBEFEN.Dravimex.Config
 
 			if (propAttrib.ModuleAttribute != null)
 				moduleAttrib = propAttrib.ModuleAttribute;
+			if (moduleData != null && !StringComparer.OrdinalIgnoreCase.Equals(moduleData.ModuleName, moduleAttrib.ModuleName))
+				moduleData = null;
 
 			// moduleData is cached across calls through ref. A property that moves to another
-			// module through its own ModuleAttribute would still be added to the module cached
-			// first.
+			// module through its own ModuleAttribute drops the cached entry and looks up its own
+			// module.
 			if (moduleData == null && !modules.TryGetValue(moduleAttrib.ModuleName, out moduleData))
 			{
 				moduleData = new ConfigModuleData(moduleAttrib);
