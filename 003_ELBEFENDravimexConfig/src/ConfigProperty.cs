@@ -104,6 +104,7 @@ public class ConfigProperty {
 		_configKey = _sourceProperty._configKey;
 		_sourceAttribute = _sourceProperty._sourceAttribute;
 		_sourceField = sourceField;
+		_textValue = _sourceProperty.ConfigValue;
 	}
 
 
@@ -278,7 +279,7 @@ public class ConfigProperty {
 
 		}
 		else if (_sourceProperty != null) {
-			_sourceProperty.ConfigValue = ConfigValue;
+			_sourceProperty.ConfigValue = _textValue;
 		}
 		else if (_sourceField != null) {
 			// A nullable field is set to null when nothing is stored, even if a default exists.
