@@ -284,7 +284,8 @@ internal class ServerAssemblyLocator
 
                 foreach (string configAsmPath in GetConfigAssemblyPaths())
                 {
-                    AddAssemblies(configAsmPath, false, fileList, uniqueNames);
+                    if (Directory.Exists(configAsmPath))
+                        AddAssemblies(configAsmPath, false, fileList, uniqueNames);
                 }
 
                 return fileList.ToArray();
