@@ -515,10 +515,9 @@ namespace ELBEFEN.Dravimex.Logging
             }
             catch ( Exception ex )
             {
-                // The failure is reported as an ordinary queued entry. When this runs on the
-                // worker, the flag is still held, so the running worker picks up the entry on its
-                // next pass.
-                Write( "Unable to trim log", ex );
+                // The failure is appended to the side .err file rather than queued, so it does
+                // not give the running worker another entry to write.
+                this.LogCatastrophicError( ex, "TrimLogFilesToSize" );
             }
         }
 
