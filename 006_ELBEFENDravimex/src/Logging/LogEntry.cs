@@ -87,6 +87,7 @@ namespace ELBEFEN.Dravimex.Logging
 
             // if we got this far then this wasn't a valid log entry, so consider
             // the entire line to be a string message
+            this._category = GetCategory(this._category);
             this.Data = new DataItem(line);
         }
 

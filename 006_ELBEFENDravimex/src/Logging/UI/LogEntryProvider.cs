@@ -140,8 +140,8 @@ namespace ELBEFEN.Dravimex.Logging.UI
 						continue;
 
 					LogEntry entry = new LogEntry(reader, line);
-					// A line that does not parse has no category; the tree files it under the
-					// default category.
+					// A line that does not parse already has the default category, under which
+					// the tree files it.
 					if (entry.Category == null)
 						entry.Category = null;
 
