@@ -151,10 +151,10 @@ namespace ELBEFEN.Dravimex.Logging.UI
 
 				if (value == null)
 				{
+					this.EntryList.VirtualListSize = 0;
 					this._entries = new LogEntryCollection();
 					this._items = null;
 					this.OnSelectedLogEntryChanged(EventArgs.Empty);
-					this.EntryList.VirtualListSize = 0;
 				}
 				else
 				{
@@ -185,21 +185,19 @@ namespace ELBEFEN.Dravimex.Logging.UI
 			// change.
 			bool shouldSelectFirstItem = (!selectionIsEmpty && 
 				this._items.Length > 0 && 
+				this._items[0] != null &&
 				this.SelectedLogEntry == this._items[0].LogEntry);
 			
 			int itemCount = this._entries.Count;
 			
-			// The cache only grows, so rows built earlier keep their index. When the count shrinks
-			// but is not zero, slots past the count are never requested because VirtualListSize
-			// caps the indices.
+			// Entries may have moved to other indices, so every cached row is dropped and rebuilt
+			// on demand. When the count shrinks, slots past the count are never requested because
+			// VirtualListSize caps the indices.
 			if (this._items.Length < itemCount)
 			{
 				Array.Resize<ListViewItem>(ref this._items, itemCount);
 			}
-			else if (itemCount == 0)
-			{
-				Array.Clear(this._items, 0, this._items.Length);
-			}
+			Array.Clear(this._items, 0, this._items.Length);
 			
 			this.EntryList.VirtualListSize = itemCount;
 			// The collection emptied while something was selected, so listeners are told the
