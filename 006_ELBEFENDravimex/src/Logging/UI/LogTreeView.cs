@@ -374,7 +374,7 @@ namespace ELBEFEN.Dravimex.Logging.UI
 
 		public void AddLog(LogInfo log, bool backgroundLoad)
 		{
-			if (backgroundLoad)
+			if (backgroundLoad && this.IsHandleCreated)
 			{
 				// The LogNode is constructed on a pool thread and added to the tree through
 				// BeginInvoke.
@@ -390,7 +390,18 @@ namespace ELBEFEN.Dravimex.Logging.UI
 		{
 			try
 			{
-				LogNode node = new LogNode(this, (LogInfo)state);
+				LogInfo log = (LogInfo)state;
+				LogNode node;
+				try
+				{
+					node = new LogNode(this, log);
+				}
+				catch
+				{
+					// Built again on the UI thread so a failure is reported to the application there.
+					this.BeginInvoke((MethodInvoker)delegate { this.AddLog(log, false); });
+					return;
+				}
 				// BeginInvoke needs this control's window handle to exist.
 				this.BeginInvoke(new AddLogNodeHandler(AddLogNode), node);
 			}
