@@ -207,7 +207,11 @@ namespace ELBEFEN.Dravimex.NZip
             using (Stream readStream = this.OpenDataStream())
             {
                 string actualFile = GetActualFullPath(folderName);
-                Directory.CreateDirectory(System.IO.Path.GetDirectoryName(actualFile));
+                string directoryName = System.IO.Path.GetDirectoryName(actualFile);
+                if (!string.IsNullOrEmpty(directoryName))
+                {
+                    Directory.CreateDirectory(directoryName);
+                }
                 using (FileStream fileStream = File.Open(actualFile, FileMode.Create, FileAccess.Write, FileShare.Read))
                 {
                     this.CopyStream(readStream, fileStream, 4096);
