@@ -510,14 +510,22 @@ namespace ELBEFEN.Dravimex.Coms.Net
             {
                 OnBeforeStart();
 
-                lock(_listeners)
+                try
                 {
-                    foreach(ListenerState state in _listeners)
+                    lock(_listeners)
                     {
-                        // The backlog is 100 pending connections per listener.
-                        state.Listener.Start(100);
-                        state.Listener.BeginAcceptSocket(new AsyncCallback(AcceptNewClient), state);
+                        foreach(ListenerState state in _listeners)
+                        {
+                            // The backlog is 100 pending connections per listener.
+                            state.Listener.Start(100);
+                            state.Listener.BeginAcceptSocket(new AsyncCallback(AcceptNewClient), state);
+                        }
                     }
+                }
+                catch
+                {
+                    Stop();
+                    throw;
                 }
                 
                 StartPingCheckTimer();
