@@ -39,7 +39,10 @@ Namespace ELBEFEN.Dravimex.Tools.UI.Controls
         End Property
 
         Private Sub List_Disposed(sender As Object, e As EventArgs)
+            AutoRefreshTimer.Stop()
             OnListDisposed()
+            AutoRefreshTimer.Dispose()
+            ImageList.Dispose()
         End Sub
 
         Protected Overridable Sub OnListDisposed()
