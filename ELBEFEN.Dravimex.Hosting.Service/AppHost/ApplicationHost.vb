@@ -356,7 +356,12 @@ Public Class ApplicationHost
                 (_mainThreadException AndAlso _
                 _appDescr.RestartOnInitializationThreadException)) Then
 
-                Start()
+                Try
+                    Start()
+                Catch ex As InvalidOperationException
+                    ' A start attempt or retry loop already in progress brings the app up.
+                    OnLogEvent("OnInitializationThreadExit: " & ex.Message, EventLogEntryType.Warning)
+                End Try
             End If
         Else
             ShutdownHostedApp()
