@@ -75,6 +75,7 @@ Namespace Install.Definition
 				_syncOverrides = Nothing
 			Else
 				_syncOverrides = New SyncOverrideCollection(Me)
+				AddHandler _syncOverrides.Changed, AddressOf SyncOverrides_Changed
 
 				For i As Integer = 0 To count - 1
 					_syncOverrides.Add(reader.ReadSerializableAbstractObject(Of SyncOverride))
@@ -1284,9 +1285,17 @@ Namespace Install.Definition
 
 			Friend Function ApproveKeyChange(ByVal itemBeingChanged As SyncOverride, ByVal target As Targets, ByVal filters As String) As Boolean
 				Dim existingItem As SyncOverride = Nothing
+				Dim key As String = GetKey(target, filters)
 
-				If _list.TryGetValue(GetKey(target, filters), existingItem) Then
+				If _list.TryGetValue(key, existingItem) Then
 					If Not existingItem Is itemBeingChanged Then Return False
+				End If
+
+				' The approved key replaces the item's current one, because the caller assigns it next.
+				Dim oldKey As String = GetKey(itemBeingChanged)
+				If _list.TryGetValue(oldKey, existingItem) AndAlso existingItem Is itemBeingChanged Then
+					_list.Remove(oldKey)
+					_list(key) = itemBeingChanged
 				End If
 
 				Return True
@@ -1380,13 +1389,13 @@ Namespace Install.Definition
 					If Not itemOld.InheritedOverride Is Nothing Then Throw New InvalidOperationException("Inherited overrides cannot be removed.")
 
 					item.SetParent(Me)
+					_list.Remove(GetKey(itemOld))
 					_list.Add(GetKey(item), item)
 					MyBase.SetItem(index, item)
+					RemoveHandler itemOld.Changed, AddressOf Child_Changed
 					AddHandler item.Changed, AddressOf Child_Changed
 
-					itemOld.SetParent(Nothing)
-					_list.Remove(GetKey(itemOld))
-					RemoveHandler itemOld.Changed, AddressOf Child_Changed
+					If Not itemOld Is item Then itemOld.SetParent(Nothing)
 
 					OnChanged()
 				Finally

@@ -120,6 +120,36 @@ Namespace Install
             End Using
         End Sub
 
+        ' Overrides are kept by target and filters. Read back from a package, an edited override still marks
+        ' its folder changed; a changed filter frees the old key, and an equal override can replace one.
+        <Fact>
+        Public Sub SyncOverridesReadBackFollowTheirEdits()
+            Dim source As String = Path.Combine(_root, "source")
+            WriteFile(source, "App.exe", "exe")
+            WriteFile(source, "data\keep.txt", "keep")
+            WriteFile(source, "old\obsolete.txt", "obsolete")
+            Dim def As InstallDefinition = CreateDefinition(source, "App.exe")
+            def.InstallFolder.SyncOverrides.Add(New DefinitionFolder.SyncOverride(Targets.Files, "*.log", DeploymentActions.Delete))
+            Dim packagePath As String = Path.Combine(_root, "app.package")
+            WritePackage(def, packagePath)
+
+            Using fs As FileStream = System.IO.File.OpenRead(packagePath)
+                Using container As New InstallContainer(fs, NZipContainer.OpenModes.Read)
+                    Dim folder As DefinitionFolder = container.DeploymentFolder
+                    Dim changes As Integer = 0
+                    AddHandler folder.Changed, Sub() changes += 1
+                    folder.SyncOverrides(0).Filters = "*.txt"
+                    Assert.NotEqual(0, changes)
+
+                    folder.SyncOverrides.Add(New DefinitionFolder.SyncOverride(Targets.Files, "*.log", DeploymentActions.NoReplace))
+                    Dim replacement As New DefinitionFolder.SyncOverride(Targets.Files, "*.txt", DeploymentActions.Install)
+                    folder.SyncOverrides(0) = replacement
+                    Assert.Same(replacement, folder.SyncOverrides.FindByKey(Targets.Files, "*.txt"))
+                    Assert.Equal(DeploymentActions.NoReplace, folder.SyncOverrides.FindByKey(Targets.Files, "*.log").OverrideAction)
+                End Using
+            End Using
+        End Sub
+
         ' The three phases, each a process of its own: this one unpacks to a temp folder and starts the
         ' copy there with /run:install, which replaces the installed files and starts the installed
         ' program with /run:install_finalize.
