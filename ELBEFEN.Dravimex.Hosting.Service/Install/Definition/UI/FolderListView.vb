@@ -24,6 +24,10 @@ Public Class FolderListView
             SetUIState()
         End Sub
 
+        Friend Sub Detach()
+            RemoveHandler Folder.InstallModeChanged, AddressOf Folder_InstallModeChanged
+        End Sub
+
         Private Sub SetUIState()
 
             If Folder.InstallMode = InstallIncludeModes.Exclude Then
@@ -63,6 +67,10 @@ Public Class FolderListView
 
         Private Sub File_InstallModeChanged(ByVal sender As Object, ByVal e As EventArgs)
             SetUIState()
+        End Sub
+
+        Friend Sub Detach()
+            RemoveHandler File.InstallModeChanged, AddressOf File_InstallModeChanged
         End Sub
 
         Private Sub SetUIState()
@@ -240,6 +248,13 @@ Public Class FolderListView
         FolderList.BeginUpdate()
         Try
 
+            For Each oldItem As ListViewItem In FolderList.Items
+                If TypeOf oldItem Is FolderListItem Then
+                    CType(oldItem, FolderListItem).Detach()
+                ElseIf TypeOf oldItem Is FileListItem Then
+                    CType(oldItem, FileListItem).Detach()
+                End If
+            Next
             FolderList.Items.Clear()
 
             If FolderInView IsNot Nothing Then
@@ -472,11 +487,14 @@ Public Class FolderListView
         ' without an extension use the "file" images added in New.
         If Not (String.IsNullOrEmpty(ext) OrElse ListImages.Images.ContainsKey(ext)) Then
 
-            Dim fileIcon As Icon = PathUtils.GetFileIcon(file.Name, PathUtils.IconSize.Small, False)
-            ListImages.Images.Add(ext, fileIcon)
-            ' The "_dis" suffix pairs with FileListItem.SetUIState. Both the plain key and its
-            ' "_dis" key are always added together.
-            ListImages.Images.Add(ext & "_dis", ToolStripRenderer.CreateDisabledImage(fileIcon.ToBitmap))
+            Using fileIcon As Icon = PathUtils.GetFileIcon(file.Name, PathUtils.IconSize.Small, False)
+                ListImages.Images.Add(ext, fileIcon)
+                ' The "_dis" suffix pairs with FileListItem.SetUIState. Both the plain key and its
+                ' "_dis" key are always added together.
+                Using iconBitmap As Bitmap = fileIcon.ToBitmap
+                    ListImages.Images.Add(ext & "_dis", ToolStripRenderer.CreateDisabledImage(iconBitmap))
+                End Using
+            End Using
 
         End If
     End Sub
@@ -529,7 +547,9 @@ Public Class FolderListView
         MyBase.OnPaint(e)
         ' Width - 1 and Height - 1 keep the 1-pixel rectangle inside the client area. A 609x347
         ' control draws from (0,0) to (608,346).
-        e.Graphics.DrawRectangle(New Pen(UISettings.BorderColor), 0, 0, Me.Width - 1, Me.Height - 1)
+        Using borderPen As New Pen(UISettings.BorderColor)
+            e.Graphics.DrawRectangle(borderPen, 0, 0, Me.Width - 1, Me.Height - 1)
+        End Using
     End Sub
 
     Private Sub InstallExcludeBtn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles InstallExcludeBtn.Click
