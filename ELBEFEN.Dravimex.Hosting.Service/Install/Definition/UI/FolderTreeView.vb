@@ -75,6 +75,7 @@ Namespace Install.Definition.UI
             Try
                 Me.Tree.BeginUpdate()
                 Try
+                    If Not Me.RootNode Is Nothing Then Me.RootNode.Unhook()
                     Me.Tree.Nodes.Clear()
                     If Not Me.InstallDefinition Is Nothing Then
                         ' The root node stands for the install folder itself. It gets a fixed
@@ -213,6 +214,7 @@ Namespace Install.Definition.UI
             Do While i < node.Nodes.Count
                 iNode = node.Nodes(i)
                 If Not iNode.Validated Then
+                    iNode.Unhook()
                     node.Nodes.RemoveAt(i)
                 Else
                     i += 1
@@ -411,6 +413,16 @@ Namespace Install.Definition.UI
                 Me.SetUIState()
             End Sub
 
+            ''' <summary>
+            ''' Stops this node and its child nodes from following their folders' install mode.
+            ''' </summary>
+            Friend Sub Unhook()
+                RemoveHandler Me.Folder.InstallModeChanged, AddressOf Me.Folder_InstallModeChanged
+                For Each iChild As FolderNode In Me.Nodes
+                    iChild.Unhook()
+                Next
+            End Sub
+
             Public ReadOnly Folder As DefinitionFolder
 
             ''' <summary>
@@ -592,9 +604,10 @@ Namespace Install.Definition.UI
                        MessageBoxIcon.Question) = Windows.Forms.DialogResult.OK Then
                         ' The node is removed before the folder is detached. ResetSelectedFolder
                         ' then picks up the tree's new selection and raises SelectedFolderChanged.
-                        Dim selectedNode As FolderNode = Me.FindNode(Me.SelectedFolder)
+                        Dim iFolder As DefinitionFolder = Me.SelectedFolder
+                        Dim selectedNode As FolderNode = Me.FindNode(iFolder)
                         selectedNode.Parent.Nodes.Remove(selectedNode)
-                        Me.SelectedFolder.Parent = Nothing
+                        iFolder.Parent = Nothing
                         Me.ResetSelectedFolder()
                     End If
                 End If
@@ -664,7 +677,9 @@ Namespace Install.Definition.UI
         Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
             MyBase.OnPaint(e)
             ' DrawRectangle covers width+1 by height+1 pixels, hence Width-1 and Height-1.
-            e.Graphics.DrawRectangle(New Pen(UISettings.BorderColor), 0, 0, Me.Width - 1, Me.Height - 1)
+            Using iPen As New Pen(UISettings.BorderColor)
+                e.Graphics.DrawRectangle(iPen, 0, 0, Me.Width - 1, Me.Height - 1)
+            End Using
         End Sub
     End Class
 
