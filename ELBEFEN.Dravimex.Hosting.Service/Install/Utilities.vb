@@ -96,6 +96,8 @@ Namespace Install
                                 End If
                             Catch ex As Exception
                                 'We'll ignore any errors
+                            Finally
+                                process.Dispose()
                             End Try
                         Next
                     End If
@@ -278,7 +280,7 @@ Namespace Install
                                 Throw
                             End If
                             'We don't need to rethrow. We just try again.
-                            log.Write(String.Format("Error while starting service '{0}'. Retries remaining: {1}", serviceName, 3 - attemptNumber), ex)
+                            If (log IsNot Nothing) Then log.Write(String.Format("Error while starting service '{0}'. Retries remaining: {1}", serviceName, 3 - attemptNumber), ex)
                             Threading.Thread.Sleep(5000)
                             attempt = False
                         End Try
