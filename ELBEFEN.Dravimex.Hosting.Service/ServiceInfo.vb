@@ -421,7 +421,7 @@ Public Class ServiceInfo
         Public lpRebootMsg As String
         Public lpCommand As String
         Public cActions As Integer
-        Public lpsaActions As Integer
+        Public lpsaActions As IntPtr
     End Structure
 
     <StructLayout(LayoutKind.Sequential)> _
@@ -470,7 +470,7 @@ Public Class ServiceInfo
     ''' Both declarations bind the same entry point, each marshaling the structure that matches
     ''' the info level it is called with.
     ''' </summary>
-    <DllImport("advapi32.dll", EntryPoint:="ChangeServiceConfig2")> _
+    <DllImport("advapi32.dll", EntryPoint:="ChangeServiceConfig2", SetLastError:=True)> _
     Public Shared Function ChangeServiceFailureActions( _
       ByVal hService As IntPtr, _
       ByVal dwInfoLevel As Integer, _
@@ -498,7 +498,7 @@ Public Class ServiceInfo
     Public Shared Function GetLastError() As Integer
     End Function
 
-    <DllImport("advapi32.dll", EntryPoint:="AdjustTokenPrivileges")> _
+    <DllImport("advapi32.dll", EntryPoint:="AdjustTokenPrivileges", SetLastError:=True)> _
     Public Shared Function AdjustTokenPrivileges( _
       ByVal TokenHandle As IntPtr, _
       ByVal DisableAllPrivileges As Boolean, _
@@ -606,6 +606,7 @@ Public Class ServiceInfo
             If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Throw New ApplicationException("Failed to Open Service Control Manager")
 
             Install()
+            Exists = True
 
             ' Opens the key the installer just created, writable. SaveEntries then replaces
             ' the installer's ImagePath with the /run:service command.
@@ -841,7 +842,7 @@ Public Class ServiceInfo
 #Region " Fields "
 
     ''' <summary>
-    ''' Save branches on Exists. Only LoadValuesFromKey sets it to True.
+    ''' Save branches on Exists. LoadValuesFromKey and a Save that installs set it to True.
     ''' </summary>
     Public Exists As Boolean
     Public ServiceName As String = String.Empty
@@ -988,7 +989,7 @@ Public Class ServiceInfo
                 .dwResetPeriod = 604800 ' 7 days for this ResetPeriod (days*hrs*mins*secs)
                 .lpCommand = failureCommand
                 .lpRebootMsg = String.Empty
-                .lpsaActions = pActions.ToInt32
+                .lpsaActions = pActions
             End With
 
             ' Change the service recovery settings.
@@ -1000,7 +1001,7 @@ Public Class ServiceInfo
             ' haveShutdown now holds the call result. Only access denied throws, and any other
             ' failure returns without an error.
             If Not haveShutdown Then
-                Dim retval As Integer = GetLastError()
+                Dim retval As Integer = Marshal.GetLastWin32Error()
 
                 If retval = ERROR_ACCESS_DENIED Then
                     Throw New Exception("Access Denied while setting Failure Actions")
@@ -1094,7 +1095,7 @@ Public Class ServiceInfo
               returnLength)
 
             ' If the call succeeded, an error value of zero is present
-            If GetLastError() <> 0 Then
+            If Marshal.GetLastWin32Error() <> 0 Then
                 Throw New Exception("Failed to grant shutdown privilege")
             End If
 
