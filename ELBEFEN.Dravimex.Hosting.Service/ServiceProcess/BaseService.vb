@@ -24,7 +24,7 @@ Namespace ServiceProcess
             ' which has to be in place before the service is run.
             Me.ServiceName = appDescr.ServiceInfo.ServiceName
 
-            HostServiceLog.Instance.Write(Logging.LogEntryTypes.Information, String.Format("Initializing service {0}", ServiceName))
+            HostServiceLog.Instance.Write(Logging.LogEntryTypes.Log_Info, String.Format("Initializing service {0}", ServiceName))
 
             _appHost = appDescr.CreateApplicationHost
             AddHandler _appHost.LogEvent, AddressOf _appHost_LogEvent
@@ -44,13 +44,13 @@ Namespace ServiceProcess
             Select Case type
 
                 Case EventLogEntryType.Error, EventLogEntryType.FailureAudit
-                    HostServiceLog.Instance.Write(Dravimex.Logging.LogEntryTypes.ErrorMessage, message)
+                    HostServiceLog.Instance.Write(Dravimex.Logging.LogEntryTypes.Log_Error, message)
 
                 Case EventLogEntryType.Warning
-                    HostServiceLog.Instance.Write(Dravimex.Logging.LogEntryTypes.Warning, message)
+                    HostServiceLog.Instance.Write(Dravimex.Logging.LogEntryTypes.Log_Warning, message)
 
                 Case Else
-                    HostServiceLog.Instance.Write(Dravimex.Logging.LogEntryTypes.Information, message)
+                    HostServiceLog.Instance.Write(Dravimex.Logging.LogEntryTypes.Log_Info, message)
 
             End Select
 
@@ -65,7 +65,7 @@ Namespace ServiceProcess
         ''' failed.
         ''' </summary>
         Protected Overrides Sub OnStart(ByVal args() As String)
-            HostServiceLog.Instance.Write(Dravimex.Logging.LogEntryTypes.Information, String.Format("Starting service {0}", Me.ServiceName))
+            HostServiceLog.Instance.Write(Dravimex.Logging.LogEntryTypes.Log_Info, String.Format("Starting service {0}", Me.ServiceName))
             _appHost.Start()
         End Sub
 
@@ -74,7 +74,7 @@ Namespace ServiceProcess
 #Region " OnStop "
 
         Protected Overrides Sub OnStop()
-            HostServiceLog.Instance.Write(Dravimex.Logging.LogEntryTypes.Information, String.Format("Stopping service {0}", Me.ServiceName))
+            HostServiceLog.Instance.Write(Dravimex.Logging.LogEntryTypes.Log_Info, String.Format("Stopping service {0}", Me.ServiceName))
             _appHost.Stop()
         End Sub
 
