@@ -42,48 +42,50 @@ Friend Module ServiceSupportMailTools
             HostServiceLog.Instance.Write(LogEntryTypes.Log_Warning, _logCategory, subject, DataItem.Empty, message)
 
             If String.IsNullOrEmpty(_supportEmail) Then Exit Sub
-            Dim supportMail As New System.Net.Mail.MailMessage
-            ' Recipients may be separated by commas or semicolons. "a@x; ;b@x" yields two
-            ' recipients; blank entries are skipped.
-            For Each to1 As String In _supportEmail.Split(","c, ";"c)
-                If String.IsNullOrEmpty(to1.Trim) Then Continue For
-                supportMail.To.Add(to1.Trim)
-            Next
-            supportMail.Subject = subject
-            supportMail.Body = message
-            If highPriority Then
-                supportMail.Priority = System.Net.Mail.MailPriority.High
-            End If
-            Dim client As New System.Net.Mail.SmtpClient
-            ' The port is applied only together with a server name.
-            If Not String.IsNullOrEmpty(_emailServer) Then
-                client.Host = _emailServer
-                client.Port = _emailServerPort
-            End If
-            If _emailServerSsl Then
-                client.EnableSsl = True
-            End If
-            If Not String.IsNullOrEmpty(_emailServerUserName) Then
-                client.Credentials = New System.Net.NetworkCredential(_emailServerUserName, _emailServerPassword)
-                ' The user name serves as the From address only when Email From is empty. An
-                ' invalid address is ignored.
-                If String.IsNullOrEmpty(_emailFrom) Then
-                    Try
-                        supportMail.From = New System.Net.Mail.MailAddress(_emailServerUserName)
-                    Catch
-                        'ignore bad usernames
-                    End Try
+            Using supportMail As New System.Net.Mail.MailMessage
+                ' Recipients may be separated by commas or semicolons. "a@x; ;b@x" yields two
+                ' recipients; blank entries are skipped.
+                For Each to1 As String In _supportEmail.Split(","c, ";"c)
+                    If String.IsNullOrEmpty(to1.Trim) Then Continue For
+                    supportMail.To.Add(to1.Trim)
+                Next
+                supportMail.Subject = subject
+                supportMail.Body = message
+                If highPriority Then
+                    supportMail.Priority = System.Net.Mail.MailPriority.High
                 End If
-            End If
-            ' Email From takes precedence over the user name.
-            If Not String.IsNullOrEmpty(_emailFrom) Then
-                Try
-                    supportMail.From = New System.Net.Mail.MailAddress(_emailFrom)
-                Catch
-
-                End Try
-            End If
-            client.Send(supportMail)
+                Using client As New System.Net.Mail.SmtpClient
+                    ' The port is applied only together with a server name.
+                    If Not String.IsNullOrEmpty(_emailServer) Then
+                        client.Host = _emailServer
+                        client.Port = _emailServerPort
+                    End If
+                    If _emailServerSsl Then
+                        client.EnableSsl = True
+                    End If
+                    If Not String.IsNullOrEmpty(_emailServerUserName) Then
+                        client.Credentials = New System.Net.NetworkCredential(_emailServerUserName, _emailServerPassword)
+                        ' The user name serves as the From address only when Email From is empty. An
+                        ' invalid address is ignored.
+                        If String.IsNullOrEmpty(_emailFrom) Then
+                            Try
+                                supportMail.From = New System.Net.Mail.MailAddress(_emailServerUserName)
+                            Catch
+                                'ignore bad usernames
+                            End Try
+                        End If
+                    End If
+                    ' Email From takes precedence over the user name.
+                    If Not String.IsNullOrEmpty(_emailFrom) Then
+                        Try
+                            supportMail.From = New System.Net.Mail.MailAddress(_emailFrom)
+                        Catch fromEx As Exception
+                            HostServiceLog.Instance.Write("Invalid Email From address for support email", fromEx)
+                        End Try
+                    End If
+                    client.Send(supportMail)
+                End Using
+            End Using
         Catch ex As Exception
 
             HostServiceLog.Instance.Write("Error sending support email", ex)
