@@ -343,12 +343,14 @@ Public Class ConfigForm
         runtimeAppDomain.ExecuteAssembly(Reflection.Assembly.GetEntryAssembly().Location, Nothing, New String() {String.Format("{0}{1}", "/run:", sessionType)})
       Finally
         Try
-          ' Unload errors are swallowed so _clientDevDomain is still cleared; it is cleared for
-          ' TCP sessions as well.
+          ' Unload errors are swallowed so _clientDevDomain is still cleared; it is cleared only
+          ' for dev sessions.
           AppDomain.Unload(runtimeAppDomain)
         Catch
         End Try
-        _clientDevDomain = Nothing
+        If startupDevSession Then
+          _clientDevDomain = Nothing
+        End If
       End Try
     Catch ex As Exception
       ' This runs on a thread-pool thread, where an unhandled exception ends the process, so even
