@@ -241,13 +241,14 @@ Public Class ServiceInstallStateToolstripButton
             End If
 
             Using BeginWait()
-                ' The check mark is toggled first, and its new value decides which call runs.
-                AutoStartServiceMenuItem.Checked = Not AutoStartServiceMenuItem.Checked
-                If AutoStartServiceMenuItem.Checked Then
+                ' The opposite of the check mark decides which call runs; the mark follows once the call succeeds.
+                Dim enableAutoStart As Boolean = Not AutoStartServiceMenuItem.Checked
+                If enableAutoStart Then
                     ServiceStateComponent.EnableAutomaticStartup()
                 Else
                     ServiceStateComponent.DisableAutomaticStartup()
                 End If
+                AutoStartServiceMenuItem.Checked = enableAutoStart
             End Using
         Catch x As Exception
             ShowError(x)
