@@ -149,7 +149,10 @@ Public Class ServiceStateComponent
             If _serviceStatus = System.ServiceProcess.ServiceControllerStatus.Stopped AndAlso _restarting Then
                 _restarting = False
                 _stateChanged = True
-                StartService()
+                Try
+                    StartService()
+                Catch
+                End Try
             End If
             OnStateChanged()
         End If
@@ -201,9 +204,9 @@ Public Class ServiceStateComponent
     ''' Stopped.
     ''' </summary>
     Public Sub RestartService()
+        ServiceController.Stop()
         _restarting = True
         _stateChanged = True
-        ServiceController.Stop()
         RefreshState()
     End Sub
 
