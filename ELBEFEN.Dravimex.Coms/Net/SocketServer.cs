@@ -739,13 +739,16 @@ namespace ELBEFEN.Dravimex.Coms.Net
 
             public TConnection Connection;
             private TSBool _connected;
+            private Socket _client;
 
             private ConnectionTimer(SocketServer<TConnection> owner, Socket client, int timeout)
             {
                 // The timer fires once, after timeout milliseconds, and is disposed when this
                 // constructor returns or throws. If the handshake has not finished by then, the
-                // callback disconnects the connection so that the blocked read or Connect call on
-                // this thread fails, and OpenRadixConnection reports it.
+                // callback disconnects the connection, or closes the socket while the type is
+                // still being read, so that the blocked read or Connect call on this thread fails,
+                // and OpenRadixConnection reports it.
+                _client = client;
                 using(Timer timer = new Timer(new TimerCallback(ConnectionTimeout), null, timeout, Timeout.Infinite))
                 {
                     SocketStream socketStream = new SocketStream(client);
@@ -790,15 +793,20 @@ namespace ELBEFEN.Dravimex.Coms.Net
 
             /// <summary>
             /// Runs on a timer thread. Once _connected is set, the timer does nothing. Before the
-            /// connection object exists, nothing is closed here, and any exception is swallowed so
-            /// the timer thread never faults.
+            /// connection object exists, the client socket is closed instead, and any exception is
+            /// swallowed so the timer thread never faults.
             /// </summary>
             private void ConnectionTimeout(object state)
             {
                 try
                 {
                     if(!this._connected)
-                        Connection.Disconnect();
+                    {
+                        if(Connection == null)
+                            _client.Close();
+                        else
+                            Connection.Disconnect();
+                    }
                 }
                 catch { }
             }
