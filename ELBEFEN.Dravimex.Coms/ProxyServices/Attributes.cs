@@ -60,7 +60,8 @@ namespace ELBEFEN.Dravimex.Coms.ProxyServices
 
 	/// <summary>
 	/// Caches the service method result based on the parameters sent in.  Subsequent method calls that
-	/// are identical will be retrieved from cache w/out actually invoking the method.  Cache is per method signature.
+	/// are identical will be retrieved from cache w/out actually invoking the method.  Cache is per method signature
+	/// and holds the last call's parameters and result.
 	/// </summary>
 	public class CacheAttribute : ServiceMethodInterceptionAttribute
 	{
@@ -81,11 +82,26 @@ namespace ELBEFEN.Dravimex.Coms.ProxyServices
 
 		public override void MethodCallPreprocess(ServiceMethodInfo.MethodCallState state)
 		{
-			if (state.Method.IsValueCached == true)
+			lock (state.Method)
 			{
-				state.ReturnValue = state.Method.CachedValue;
-				state.ContinueProcessing = false;
+				if (state.Method.IsValueCached == true && IsSameArguments(state.Method.CachedArguments, state.MethodCall.GetArguments()))
+				{
+					state.ReturnValue = state.Method.CachedValue;
+					state.ContinueProcessing = false;
+				}
 			}
+		}
+
+		private static bool IsSameArguments(object[] cached, object[] arguments)
+		{
+			if (cached.Length != arguments.Length)
+				return false;
+			for (int i = 0; i < cached.Length; i++)
+			{
+				if (!object.Equals(cached[i], arguments[i]))
+					return false;
+			}
+			return true;
 		}
 
 		public override void MethodCallCatch(ServiceMethodInfo.MethodCallState state, Exception ex)
@@ -98,10 +114,14 @@ namespace ELBEFEN.Dravimex.Coms.ProxyServices
 
 		public override void MethodCallPostprocess(ServiceMethodInfo.MethodCallState state)
 		{
-			if (state.Method.IsValueCached == false)
+			lock (state.Method)
 			{
-				state.Method.CachedValue = state.ReturnValue;
-				state.Method.IsValueCached = true;
+				if (state.ContinueProcessing)
+				{
+					state.Method.CachedValue = state.ReturnValue;
+					state.Method.CachedArguments = state.MethodCall.GetArguments();
+					state.Method.IsValueCached = true;
+				}
 			}
 		}
 	}

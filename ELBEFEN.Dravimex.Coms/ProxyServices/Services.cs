@@ -163,6 +163,7 @@ namespace ELBEFEN.Dravimex.Coms.ProxyServices
 		//The following members should only be accessed by the engine (Exact thread safety may not be critical on them)
 		internal bool IsValueCached;
 		internal object CachedValue;
+		internal object[] CachedArguments;
 
 		protected internal ServiceMethodInfo(ServiceInfo owner, System.Reflection.MethodInfo methodInfo)
 		{

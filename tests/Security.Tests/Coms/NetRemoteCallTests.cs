@@ -1,4 +1,6 @@
 using System;
+using System.Net;
+using System.Net.Sockets;
 using ELBEFEN.Dravimex.Coms;
 using ELBEFEN.Dravimex.Coms.Net;
 using ELBEFEN.Dravimex.Coms.ProxyServices;
@@ -7,8 +9,41 @@ using Xunit;
 
 namespace Security.Tests.Coms
 {
+    [ServiceTarget("Security.Tests.Square")]
+    public interface ISquareService
+    {
+        int Square(int value);
+    }
+
+    public class SquareService : Service, ISquareService
+    {
+        public static int Calls;
+
+        [Cache]
+        public int Square(int value)
+        {
+            Calls++;
+            return value * value;
+        }
+    }
+
     public class NetRemoteCallTests
     {
+        // A plain socket server that reads the connection type byte first, with a short handshake timeout.
+        private class TypedSocketServer : SocketServer<SocketRadixConnection>
+        {
+            public TypedSocketServer(int port) : base(new IPEndPoint(IPAddress.Loopback, port))
+            {
+                ReadConnectionType = true;
+                ConnectionTimeout = TimeSpan.FromSeconds(1);
+            }
+
+            protected override SocketRadixConnection CreateServerConnection(ISocketStream socketStream, byte connectionType)
+            {
+                return new SocketRadixConnection(socketStream, this);
+            }
+        }
+
         [Theory]
         [InlineData("", true)]
         [InlineData("?compression=off", false)]
@@ -93,6 +128,34 @@ namespace Security.Tests.Coms
                 Exception ex = Record.Exception(() => Service.CreateProxy<IEchoService>(client).Join("", new[] { "x" }));
                 Assert.IsType<NotConnectedException>(ex);
             }
+        }
+
+        [Fact]
+        public void SilentClient_IsClosedOnceTheConnectionTimeoutPasses()
+        {
+            int port = NetTestHost.FreePort();
+            using (var server = new TypedSocketServer(port))
+            using (var client = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp))
+            {
+                server.Start();
+                client.ReceiveTimeout = 10000;
+                client.Connect(new IPEndPoint(IPAddress.Loopback, port));
+
+                Assert.Equal(0, client.Receive(new byte[1]));
+            }
+        }
+
+        // A cached method answers a repeated call from its cache, and a call with other arguments with its own result.
+        [Fact]
+        public void CachedMethod_AnswersEachArgumentWithItsOwnResult()
+        {
+            RadixConnection.LocalConnection.ServiceRegistry.RegisterServiceTypes(new[] { typeof(SquareService) });
+            ISquareService square = Service.CreateProxy<ISquareService>();
+
+            Assert.Equal(9, square.Square(3));
+            Assert.Equal(9, square.Square(3));
+            Assert.Equal(16, square.Square(4));
+            Assert.Equal(2, SquareService.Calls);
         }
 
         [Fact]
