@@ -1077,7 +1077,7 @@ Namespace Install.Definition
 
 					Dim filters As String() = _filters
 					If Not filters Is Nothing AndAlso filters.Length > 0 Then Return filters
-					Return New String() {}		' Return an empty array to prevent NullReference exceptions from being thrown
+					Return New String() {DefaultFilter}		' No filters of its own reads as the default filter, as Filters shows it
 				End Get
 			End Property
 
@@ -1134,7 +1134,7 @@ Namespace Install.Definition
 
 			''' <summary>
 			''' Like follows Option Compare Text, so matching ignores case and the wildcards *, ?, #
-			''' and bracket lists apply. An empty FilterArray matches nothing.
+			''' and bracket lists apply. An override without filters of its own matches by DefaultFilter.
 			''' </summary>
 			Private Function IsFilterMatch(ByVal name As String) As Boolean
 				Dim filterList As String() = FilterArray

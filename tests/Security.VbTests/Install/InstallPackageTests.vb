@@ -120,8 +120,9 @@ Namespace Install
             End Using
         End Sub
 
-        ' Overrides are kept by target and filters. Read back from a package, an edited override still marks
-        ' its folder changed; a changed filter frees the old key, and an equal override can replace one.
+        ' Overrides are kept by target and filters. Read back from a package, each applies by its filters, an
+        ' edited override still marks its folder changed; a changed filter frees the old key, and an equal
+        ' override can replace one.
         <Fact>
         Public Sub SyncOverridesReadBackFollowTheirEdits()
             Dim source As String = Path.Combine(_root, "source")
@@ -130,12 +131,15 @@ Namespace Install
             WriteFile(source, "old\obsolete.txt", "obsolete")
             Dim def As InstallDefinition = CreateDefinition(source, "App.exe")
             def.InstallFolder.SyncOverrides.Add(New DefinitionFolder.SyncOverride(Targets.Files, "*.log", DeploymentActions.Delete))
+            def.InstallFolder.SyncOverrides.Add(New DefinitionFolder.SyncOverride(Targets.Files, Nothing, DeploymentActions.NoReplace))
             Dim packagePath As String = Path.Combine(_root, "app.package")
             WritePackage(def, packagePath)
 
             Using fs As FileStream = System.IO.File.OpenRead(packagePath)
                 Using container As New InstallContainer(fs, NZipContainer.OpenModes.Read)
                     Dim folder As DefinitionFolder = container.DeploymentFolder
+                    ' The override left with the default filter ("*.*") takes the files that "*.log" does not.
+                    Assert.Equal(DeploymentActions.NoReplace, folder.GetFileDeploymentAction("notes.txt"))
                     Dim changes As Integer = 0
                     AddHandler folder.Changed, Sub() changes += 1
                     folder.SyncOverrides(0).Filters = "*.txt"
