@@ -59,12 +59,15 @@ namespace VALDEZO.GALLENEX.Scanning
 
         public static void ConvertFileToJpeg(string nonJpegFilePath, string destinationFilePath, int compressionLevel)
         {
-            Bitmap bitmap = new Bitmap(Globals.ImageFromFile(nonJpegFilePath));
-            EncoderParameters encoderParameters = new EncoderParameters(1);
-            // compressionLevel is the JPEG Quality value, 0 to 100; higher means better quality
-            // and a larger file.
-            encoderParameters.Param[0] = new EncoderParameter(Encoder.Quality, (long)compressionLevel);
-            bitmap.Save(destinationFilePath, Globals.GetEncoderInfo("image/jpeg"), encoderParameters);
+            using (Image image = Globals.ImageFromFile(nonJpegFilePath))
+            using (Bitmap bitmap = new Bitmap(image))
+            {
+                EncoderParameters encoderParameters = new EncoderParameters(1);
+                // compressionLevel is the JPEG Quality value, 0 to 100; higher means better quality
+                // and a larger file.
+                encoderParameters.Param[0] = new EncoderParameter(Encoder.Quality, (long)compressionLevel);
+                bitmap.Save(destinationFilePath, Globals.GetEncoderInfo("image/jpeg"), encoderParameters);
+            }
         }
 
         public static bool IsTiffFile(string imageFile)
